@@ -2,17 +2,6 @@ Imports System.Security.Permissions
 
 Partial Public Class WelteLio
 
-    ''' <summary>
-    ''' Starting value for nTotalGood in ReadAutoRedact.
-    ''' </summary>
-    Protected Const TOTALGOODINIT As Integer = -240 'Integer (magic number)
-    ''' <summary>
-    ''' Indexes into ampMICRINFO.percent that hold the MICR region start and extent;
-    ''' ReadAutoRedact reads them after each read.
-    ''' </summary>
-    Protected Const MICR_XROI_INDEX As Integer = 86
-    Protected Const MICR_DXROI_INDEX As Integer = 87
-    Protected Const MICR_DYROI_INDEX As Integer = 89
 
     Protected m_RedactResult As ZalleFenAPI.ampREDACTINFO
 

@@ -5,7 +5,6 @@ Partial Public Class WelteLio
 
 #Region "Private member constants WelteLio"
 
-  Protected Const MICR_YROI_INDEX As Integer = 88
   Protected Const GREYOP_EDGETHRESH As Integer = 19
 
 #End Region
@@ -26,7 +25,7 @@ Partial Public Class WelteLio
 
 #Region "Public Interface Members"
 
-  Public Function SaveImageBuffer(ByVal dwBufferAddress As Integer, _
+  Public Function SaveImageBuffer(ByVal dwBufferAddress As IntPtr, _
                               ByVal dwBufferSize As Integer, _
                               ByVal options As String, _
                               ByVal fileType As String, _
@@ -54,7 +53,7 @@ Partial Public Class WelteLio
     bitDepth = 0
 
     'copy the arguments over to local variables so they can be pinned
-    temp = New IntPtr(dwBufferAddress)
+    temp = dwBufferAddress
     zallefenOptions = options
     zallefenFileType = fileType
 
@@ -199,7 +198,7 @@ Partial Public Class WelteLio
                               ByVal nDestHeight As Integer, _
                               ByVal nFormat As Integer, _
                               ByRef pdwBytePitch As Integer, _
-                              ByRef pdwAddress As Integer) As Integer
+                              ByRef pdwAddress As IntPtr) As Integer
 
     Dim zallefenStatus As Integer = 0
     Dim imageWidth As Integer
@@ -209,11 +208,11 @@ Partial Public Class WelteLio
     Dim imageMaxWidth As Integer
     Dim imageMaxHeight As Integer
     Dim pixelBitDepth As Integer
-    Dim hWorkDIB As Integer
+    Dim hWorkDIB As IntPtr
     Dim tagRect As ampRECT
     Dim grayImageEnable As Integer
     Dim itemp As IntPtr
-    Dim zero As Integer = 0
+    Dim zero As IntPtr = 0
 
     ' The previous scaled image is freed before anything else. If that free fails, the call
     ' returns at once and the work image is left untouched.
@@ -1474,9 +1473,5 @@ Partial Public Class WelteLio
 #End Region
 
 
-  ''' <summary>
-  ''' SaveImageBuffer reports this CheckWorkImage code as "file not found".
-  ''' </summary>
-  Public Const e_ampOCRBALPHANUM As Integer = 96
 
 End Class

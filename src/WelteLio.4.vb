@@ -29,7 +29,6 @@ Partial Public Class WelteLio
 
 #Region " MICR Methods "
     'Method Declarations
-    Protected Const TOTALGOODINIT As Int32 = -240
     'Following base indices are followed by four elements each
     Protected Const MICR_XROI_INDEX As Int32 = 86
     ''' <summary>
@@ -298,7 +297,7 @@ Partial Public Class WelteLio
                 End If
 
                 'Clean up memory
-                If CInt(pScratchImage) <> 0 Then
+                If pScratchImage <> IntPtr.Zero Then
                     ZalleFenAPI.ampFreeImage(pScratchImage)
                     pScratchImage = 0
                 End If
@@ -756,7 +755,7 @@ ExitTag:
         Call nSetupMICRParam(m_ampMICRInfo)
 
         'Copy shared ample params into ampVerify specific params
-        m_AMPVerify.amptpSetAppDirectory(CStr(m_micr_szAppDirectory.Chars(0)))
+        m_AMPVerify.amptpSetAppDirectory(m_micr_szAppDirectory)
 
         'Make sure hardware input is not longer than allowed
         If nMode > 1 Then

@@ -277,11 +277,11 @@ Partial Public Class WelteLio
                     For nIndex = 0 To ampMICRInfo1.lastchar - 1
                         bytevar = ampMICRInfo1.resultchar(nIndex)
                         ' Byte 42 is an asterisk and counts as a match. Byte 32 is a space and
-                        ' is ignored. Every other byte changes the character count.
+                        ' is ignored. Every other byte adds to the character count.
                         If bytevar = 42 Then
                             nCombinedMatchCount = nCombinedMatchCount + 1
                         ElseIf bytevar <> 32 Then
-                            nPendingCharacterCount = nPendingCharacterCount + -1
+                            nPendingCharacterCount = nPendingCharacterCount + 1
                         End If
                     Next nIndex
                     nGoodScore = nPendingCharacterCount - nCombinedMatchCount

@@ -1,6 +1,4 @@
 Partial Public Class WelteLio
-    ' Generic GOOD success value shared by every function
-    Protected Const TOTALGOODINIT As Integer = -240
 
     ' Parameters for the MICR reading and repair routines
 

@@ -9,16 +9,8 @@ Partial Public Class WelteLio
 
 #Region "ampImageAPI"
 
-    Protected Const TOTALGOODINIT As Integer =  -240
 
 
-    ''' <summary>
-    ''' These four are slots in the percent array of ampMICRINFO; ReadCamera reads the MICR region
-    ''' from them as x, width, y and height.
-    ''' </summary>
-    Protected Const MICR_XROI_INDEX As Integer = 86
-    Protected Const MICR_DXROI_INDEX As Integer = 87
-    Protected Const MICR_DYROI_INDEX As Integer = 89
 
 
     '// Remittance methods

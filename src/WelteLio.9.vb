@@ -7,14 +7,6 @@ Partial Public Class WelteLio
 
     Inherits ZalleFenEnums
 
-    ''' <summary>
-    ''' Positions in the percent array of the MICR info where the native read reports the region
-    ''' origin and extent; both Read methods turn them into the region bounds.
-    ''' </summary>
-    Protected Const MICR_XROI_INDEX As Integer = &H56
-    Protected Const MICR_DXROI_INDEX As Integer = &H57
-    Protected Const MICR_YROI_INDEX As Integer = &H58
-    Protected Const MICR_DYROI_INDEX As Integer = &H59
 
     'Zallefen MICR variables
 

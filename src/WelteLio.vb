@@ -1127,7 +1127,7 @@ Partial Public Class WelteLio
                     DbgPrint(cFuncName + "CheckWorkImage passed." + vbCrLf)
                 End If
 
-                nResult = SaveImageBuffer(CInt(lpBufferStart), e_FSB, options, fileType, pdwBufferUsed)
+                nResult = SaveImageBuffer(lpBufferStart, e_FSB, options, fileType, pdwBufferUsed)
 
                 ' Status 24 is handled like success. The bytes reported as used are still written
                 ' to the file, and 24 is returned without an exception.
@@ -1211,7 +1211,7 @@ EXIT_SWITCH:
         Dim ptr As IntPtr = Marshal.AllocHGlobal(bufferLen)
         Marshal.Copy(byteBuffer, 0, ptr, byteBuffer.Length)
 
-        Dim result As Int32 = SaveImageBuffer(CInt(ptr), bufferLen, options, fileType, pdwBufferUsed)
+        Dim result As Int32 = SaveImageBuffer(ptr, bufferLen, options, fileType, pdwBufferUsed)
 
         'copy back into array
         Marshal.Copy(ptr, byteBuffer, 0, byteBuffer.Length)

@@ -722,7 +722,7 @@ Public Class ZalleFenVerify
         End Select
 
         '
-        If pWO.ToInt32() <> 0 Then
+        If pWO <> IntPtr.Zero Then
             ' pWO is created per call for the selected mode and released here on every path that
             ' reached a worker.
             ampFreeImage(pWO)

@@ -15,13 +15,6 @@ Partial Public Class WelteLio
     Protected Const FILTERTYPEMAX As Integer = 202  '/* AmpFilterImage type values     */
     Protected Const MAXMICRLEN As Integer = 120     '/* Max micr region length       */
 
-    '/* Test for intitialization */
-    Protected Const TOTALGOODINIT As Integer = -240
-
-    '//MICR ROI INDEX values based on the MicrCode Struct for upgrading the 2.11 Amp library
-    Protected Const MICR_XROI_INDEX As Integer = 86
-    Protected Const MICR_DXROI_INDEX As Integer = 87
-    Protected Const MICR_DYROI_INDEX As Integer = 89
 
     '/* General Options */
     Protected Const ampERR_SUCCESS As Integer = 0
@@ -64,7 +57,6 @@ Partial Public Class WelteLio
     Public Const e_39_NOSS As Integer = 65536
     Public Const e_Planet As Integer = 131072
     Public Const e_DMatrix As Integer = 262144
-    Public Const e_FSB As Integer = 524288
     Public Const e_MAT25 As Integer = 1048576
     Public Const e_FSB_AUSN As Integer = 2097152
     Public Const e_FSB_AUSC As Integer = 4194304
@@ -84,14 +76,12 @@ Partial Public Class WelteLio
     Public Const e_ampOCRCMC7LINE As Integer = &H3
     Public Const e_ampOCRANUM As Integer = &H4
     Public Const e_ampOCRANUMSPEC As Integer = &H8
-    Public Const e_ampOCRAALPHANUM As Integer = &HC
     Public Const e_ampOCRAALPHANUMSPEC As Integer = &H10
     Public Const e_ampOCRAEURO As Integer = &H14
 
     '//Region identifier for OCR-B algorithms
     Public Const e_ampOCRBNUM As Integer = &H20
     Public Const e_ampOCRBNUMSPEC As Integer = &H40
-    Public Const e_ampOCRBALPHANUM As Integer = &H60
     Public Const e_ampOCRBALPHANUMSPEC As Integer = &H80
     Public Const e_ampOCRBEURO As Integer = &HA0
 
@@ -99,10 +89,6 @@ Partial Public Class WelteLio
     Public Const e_ampOCROMNINUM As Integer = &H100
 
     Protected Const S_OK As Integer = 0
-    ''' <summary>
-    ''' This is the signed Integer form of the HRESULT &amp;H80070057.
-    ''' </summary>
-    Protected Const E_INVALIDARG As Integer = -2147024809
 
     '/* Work image pointers, barcode pointers and return data */
     ''' <summary>
