@@ -9,7 +9,7 @@ Imports Xunit
 ''' </summary>
 Public Module TestImages
 
-    Public Const CodeLine As String = "C1234C A123456789A 987654321C B0000012345B"
+    Public Const CodeLine As String = "C1234C 5A123456789A 987654321C B0000012345B"
 
     ''' <summary>
     ''' Writes the lines to a new file under the temp folder and returns its path.
