@@ -1628,10 +1628,14 @@ EXPORT int ampPrepMicr(image *s, image *d, ampPrepInfo *pi)
     if (deg != 0 && deg != 90 && deg != 180 && deg != 270) RET(E_ARG);
     image *t = img_rotate(s, deg);
     if (pi->BlackEdges) {
-        for (int y = 0; y < t->h && row_black(t, y); y++) for (int x = 0; x < t->w; x++) sv(t, x, y, 255, 128);
-        for (int y = t->h - 1; y >= 0 && row_black(t, y); y--) for (int x = 0; x < t->w; x++) sv(t, x, y, 255, 128);
-        for (int x = 0; x < t->w && col_black(t, x); x++) for (int y = 0; y < t->h; y++) sv(t, x, y, 255, 128);
-        for (int x = t->w - 1; x >= 0 && col_black(t, x); x--) for (int y = 0; y < t->h; y++) sv(t, x, y, 255, 128);
+        int top = 0, bottom = t->h, left = 0, right = t->w;
+        while (top < t->h && row_black(t, top)) top++;
+        while (bottom > top && row_black(t, bottom - 1)) bottom--;
+        while (left < t->w && col_black(t, left)) left++;
+        while (right > left && col_black(t, right - 1)) right--;
+        for (int y = 0; y < t->h; y++)
+            for (int x = 0; x < t->w; x++)
+                if (y < top || y >= bottom || x < left || x >= right) sv(t, x, y, 255, 128);
     }
     pi->SkewDetected = 0;
     img_take(d, t);
