@@ -30,7 +30,7 @@ Module Program
             Console.WriteLine("aux on-us {0}, EPC {1}, route {2}, on-us {3}, amount {4}", szAux, szEPC, szRoute, szOnUs, szAmount)
         End If
 
-        img.symbologyMask = CUInt(WelteLio.e_ALL - 1)
+        img.symbologyMask = CUInt(WelteLio.e_ALL)
         img.ScanBarCodes()
         For i As Integer = 0 To img.count - 1
             img.index = i

@@ -88,8 +88,9 @@ Partial Public Class WelteLio
                 If pDestWorkimage <> IntPtr.Zero Then
                     ' The slot is cleared right after the free. If the free or the create
                     ' below fails and the method leaves through GetOut, the slot then holds
-                    ' IntPtr.Zero and never a handle that has already been freed.
-                    Status = ZalleFenAPI.ampFreeImage(pDestWorkimage)
+                    ' IntPtr.Zero and never a handle that has already been freed. A slot that
+                    ' is also the source is freed only after the prep, at GetOut.
+                    If nDestinationBuffer <> nSourceBuffer Then Status = ZalleFenAPI.ampFreeImage(pDestWorkimage)
                     m_pImageArray(nDestinationBuffer) = IntPtr.Zero
                     If Status <> 0 Then
                         GoTo GetOut
@@ -154,6 +155,8 @@ GetOut:
                 ZalleFenAPI.ampFreeImage(pDestWorkimage)
             End If
         End If
+        ' A slot that was both source and destination now holds the new image.
+        If nDestinationBuffer = nSourceBuffer And nSourceBuffer >= 0 Then ZalleFenAPI.ampFreeImage(pSourceWorkimage)
 
         If (m_nDebugTraceEnable <> 0) Then
             DbgPrint("Post PrepareMICRImage Parameters" & vbCrLf)
@@ -276,7 +279,7 @@ GetOut:
             ElseIf nDestinationBuffer >= 0 And nDestinationBuffer <= 9 Then
                 pDestWorkImage = m_pImageArray(nDestinationBuffer)
                 If pDestWorkImage <> IntPtr.Zero Then
-                    Status = ZalleFenAPI.ampFreeImage(pDestWorkImage)
+                    If nDestinationBuffer <> nSourceBuffer Then Status = ZalleFenAPI.ampFreeImage(pDestWorkImage)
                     m_pImageArray(nDestinationBuffer) = IntPtr.Zero
                     If Status <> 0 Then
                         GoTo GetOut
@@ -332,6 +335,8 @@ GetOut:
                 ZalleFenAPI.ampFreeImage(pDestWorkImage)
             End If
         End If
+        ' A slot that was both source and destination now holds the new image.
+        If nDestinationBuffer = nSourceBuffer And nSourceBuffer >= 0 Then ZalleFenAPI.ampFreeImage(pSourceWorkImage)
 
         If (m_nDebugTraceEnable <> 0) Then
             DbgPrint("Post PrepareImage Parameters" & vbCrLf)
@@ -439,7 +444,7 @@ GetOut:
             ElseIf nDestinationBuffer >= 0 And nDestinationBuffer <= 9 Then
                 pDestWorkImage = m_pImageArray(nDestinationBuffer)
                 If pDestWorkImage <> IntPtr.Zero Then
-                    Status = ZalleFenAPI.ampFreeImage(pDestWorkImage)
+                    If nDestinationBuffer <> nSourceBuffer Then Status = ZalleFenAPI.ampFreeImage(pDestWorkImage)
                     m_pImageArray(nDestinationBuffer) = IntPtr.Zero
                     If Status <> 0 Then
                         GoTo GetOut
@@ -498,6 +503,8 @@ GetOut:
                 ZalleFenAPI.ampFreeImage(pDestWorkImage)
             End If
         End If
+        ' A slot that was both source and destination now holds the new image.
+        If nDestinationBuffer = nSourceBuffer And nSourceBuffer >= 0 Then ZalleFenAPI.ampFreeImage(pSourceWorkImage)
 
         If (m_nDebugTraceEnable <> 0) Then
             DbgPrint("Post PrepareCouponImage Parameters" & vbCrLf)
@@ -671,7 +678,7 @@ GetOut:
                 ' Bytes equal to &H2A are counted in ScotCount, spaces are skipped, and every
                 ' other byte before lastchar counts in CharCount. For "12 34*" that gives a
                 ' CharCount of 4 and a ScotCount of 1.
-                For i = 0 To micrInfo.lastchar - 1
+                For i = 0 To Math.Min(micrInfo.lastchar, micrInfo.resultchar.Length) - 1
                     currentChar = micrInfo.resultchar(i)
                     If currentChar = &H2A Then
                         ScotCount = ScotCount + 1

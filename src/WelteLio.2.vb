@@ -370,11 +370,10 @@ Partial Public Class WelteLio
       DbgPrint(" Gray depth   = " + pixelBitDepth.ToString + vbCrLf)
     End If
 
-    ' Pitch is bytes per row. For 1 bit it is imageMaxWidth / 8, so 1600 pixels gives 200 bytes;
-    ' the division is done in floating point and rounded by CInt. Any other depth is treated as
-    ' 4 bytes per pixel.
+    ' Pitch is bytes per row. For 1 bit it is imageMaxWidth / 8 rounded up, so 1600 pixels gives
+    ' 200 bytes and 1601 gives 201. Any other depth is treated as 4 bytes per pixel.
     If (pixelBitDepth = 1) Then
-      pdwBytePitch = CInt(imageMaxWidth / 8)
+      pdwBytePitch = (imageMaxWidth + 7) \ 8
     Else
       pdwBytePitch = imageMaxWidth * 4
     End If
@@ -410,6 +409,8 @@ Partial Public Class WelteLio
           DbgPrint(" Using 32-bit color.")
         End If
         pdwBytePitch = imageMaxWidth * 4
+      Else
+        ampFreeImage(colorBuffer)
       End If
 
     End If
@@ -482,17 +483,18 @@ Partial Public Class WelteLio
         End If
       Else
         If rcVal = 47 Then
+          ampFreeImage(hFilterImage)
           Throw New System.Exception("ampImage: FilterImage - invalid argument")
         End If
       End If
     End If
 
-    ' The copy back runs on every path past the create, including when CheckWorkImage or the
-    ' filter returned nonzero. A copy failure throws.
-    zallefenStatus = ampCopyImage(hFilterImage, _
+    ' The copy back runs only when CheckWorkImage and the filter succeeded. A copy failure throws.
+    If (rcVal = 0) Then zallefenStatus = ampCopyImage(hFilterImage, _
                                  m_pWorkImage)
 
     If (zallefenStatus <> 0) Then
+      ampFreeImage(hFilterImage)
       Throw New System.Exception("ampImage: FilterImage - copy image error")
     End If
 
@@ -914,6 +916,8 @@ Partial Public Class WelteLio
           m_imageWidth = imageWidth
           m_imageHeight = imageHeight
           m_nPixelBitDepth = pixelBitDepth
+        Else
+          ampFreeImage(pDestImage)
         End If
         rcVal = zallefenStatus
       End If
@@ -991,6 +995,8 @@ Partial Public Class WelteLio
           ' Marking the image as grey keeps the pixelBitDepth getter from thresholding the
           ' promoted image straight back to bi-level.
           m_nGrayImageEnable = 1
+        Else
+          ampFreeImage(pDestImage)
         End If
         rcVal = zallefenStatus
       End If
@@ -1148,6 +1154,8 @@ Partial Public Class WelteLio
               End If
             End If
         End Select
+        ' Style 0 has freed its unused destination already; the others free it here.
+        If (nStyle <> 0) And (m_pWorkImage <> pDestImage) Then ampFreeImage(pDestImage)
 
         ' An nStyle outside 0 to 3 matches no case, so the status stays 0 from the create. The
         ' cached metrics are then refreshed from the unchanged work image.
@@ -1233,6 +1241,8 @@ Partial Public Class WelteLio
         If (zallefenStatus = 0) Then
           ampFreeImage(m_pWorkImage)
           m_pWorkImage = pDestImage
+        Else
+          ampFreeImage(pDestImage)
         End If
 
         If (zallefenStatus = 0) Then
@@ -1385,12 +1395,9 @@ Partial Public Class WelteLio
                                               0, threshold, 0.0, 0)
             m_nPixelBitDepth = 1
             rc = m_nPixelBitDepth
-            ' If thresholding fails, both the work image and the new bi-level image are freed
-            ' and -1 is returned. m_pWorkImage is then 0, while m_bImageIsLoaded keeps its
-            ' value.
+            ' If thresholding fails, the new bi-level image is freed and -1 is returned; the
+            ' work image is kept.
             If (zallefenStatus <> 0) Then
-              ampFreeImage(m_pWorkImage)
-              m_pWorkImage = 0
               ampFreeImage(pBilevelImage)
               rc = -1
               Return (rc)

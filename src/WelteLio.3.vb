@@ -191,6 +191,7 @@ Exit_Function:
         'Deallocate the work image we want to replace with our buffered image
         nResult = ZalleFenAPI.ampFreeImage(m_pWorkImage)
         If nResult Then GoTo Exit_Function
+        m_pWorkImage = IntPtr.Zero
 
         'Get the metrics of the image to be copied into work image
         nResult = ZalleFenAPI.ampGetGrayImageMetrics(m_pImageArray(nBufferIndex), nWidth, nHeight, nLeftOff, nTopOff, nMaxWidth, nMaxHeight, nBits)
@@ -558,9 +559,9 @@ Exit_Function:
 
     Public WriteOnly Property symbologyMask() As UInteger
         Set(ByVal Value As UInteger)
-            ' 134217728 is 2^27. Any mask built from bits 0-26 passes, bit 27 passes only on its
-            ' own, and 0 is rejected because it would enable nothing.
-            If (Value > 0 And Value <= 134217728) Then
+            ' Any mask built from bits 0-27 (up to e_ALL) passes, and 0 is rejected because it
+            ' would enable nothing.
+            If (Value > 0 And Value <= e_ALL) Then
                 ' a bit mask for each symbology
                 ' the bit must be set to turn the symbology on
                 m_barcodeSymbologyMask = Value

@@ -350,7 +350,7 @@ Partial Public Class WelteLio
                         i = ampMICRInfoUpright.lastchar
                         If i < 0 Or i >= ampMICRInfoUpright.resultchar.Length Then i = ampMICRInfoUpright.resultchar.Length - 1
                         ampMICRInfoUpright.resultchar(i) = 0
-                        For nComboIncrement = 0 To ampMICRInfoUpright.lastchar - 1
+                        For nComboIncrement = 0 To Math.Min(ampMICRInfoUpright.lastchar, ampMICRInfoUpright.resultchar.Length) - 1
                             Asterisk = ampMICRInfoUpright.resultchar(nComboIncrement)
                             ' 42 is ASCII '*' and 32 is a space. Asterisks are counted separately,
                             ' and spaces are not counted at all.
@@ -432,7 +432,8 @@ Partial Public Class WelteLio
                                     End If
 
                                     If nRetVal <> 0 Then
-                                        GoTo ExitTag
+                                        ' The scratch image is freed below, under Clean up memory.
+                                        Call ZalleFenAPI.ampFreeImage(pRepairScratchImage)
                                     Else
                                         Call nSetupMICRPrep(MICRPrepInfo)
                                         nRetVal = ZalleFenAPI.ampPrepMicr(pRepairScratchImage, pScratchImage, MICRPrepInfo)
@@ -583,7 +584,7 @@ Partial Public Class WelteLio
                             ampMICRInfoUpsideDown.resultchar(i) = 0
                             nUprightCharCount = 0
                             nUprightWhiteCount = 0
-                            For nComboIncrement = 0 To ampMICRInfoUpsideDown.lastchar - 1
+                            For nComboIncrement = 0 To Math.Min(ampMICRInfoUpsideDown.lastchar, ampMICRInfoUpsideDown.resultchar.Length) - 1
                                 Asterisk = ampMICRInfoUpsideDown.resultchar(nComboIncrement)
                                 If Asterisk = 42 Then
                                     nUprightWhiteCount += 1
@@ -758,7 +759,7 @@ ExitTag:
         m_AMPVerify.amptpSetAppDirectory(m_micr_szAppDirectory)
 
         'Make sure hardware input is not longer than allowed
-        If nMode > 1 Then
+        If nMode > 1 Or pHardwareMICR.Length >= MAXMICRLEN Then
             nReturnValue = 47
             GoTo VerifyEnding
         Else

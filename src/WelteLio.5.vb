@@ -71,8 +71,9 @@ Partial Public Class WelteLio
 		' set the Application Directory.
 		m_AMPVerify.amptpSetAppDirectory(m_micr_szAppDirectory)
 		
-		' Any mode above 1 ends here with status 47, before the hardware line is loaded.
-		If (nMode > 1) Then
+		' Any mode above 1, or a hardware line too long for resultchar, ends here with status 47,
+		' before the hardware line is loaded.
+		If (nMode > 1) Or (pHardwareMICR.Length >= MAXMICRLEN) Then
 			' Error
 			nStatus = 47
 			GoTo GETOUT
@@ -152,7 +153,7 @@ Partial Public Class WelteLio
 			' retry 1.
 			m_AMPVerify.amptpSetVerifyRetry(1)
             ' set the minimum confidence for the fields
-            m_AMPVerify.amptpSetVerifyCheckMinConfidence(m_nFieldMinConf)
+            m_AMPVerify.amptpSetVerifyFieldMinConfidence(m_nFieldMinConf)
             ' The stored minimums are pushed again before every run, so values set through
             ' SetFieldVerifyMinConf are what the engine uses.
             m_AMPVerify.amptpSetVerifyAccountMinConfidence(m_nFieldAccountMC)

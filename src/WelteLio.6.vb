@@ -274,7 +274,7 @@ Partial Public Class WelteLio
 
                     'make sure the next byte to read after pending characters is null (possible instruction on read)
                     ampMICRInfo1.resultchar(nPendingChars) = 0
-                    For nIndex = 0 To ampMICRInfo1.lastchar - 1
+                    For nIndex = 0 To Math.Min(ampMICRInfo1.lastchar, ampMICRInfo1.resultchar.Length) - 1
                         bytevar = ampMICRInfo1.resultchar(nIndex)
                         ' Byte 42 is an asterisk and counts as a match. Byte 32 is a space and
                         ' is ignored. Every other byte adds to the character count.
@@ -337,6 +337,9 @@ Partial Public Class WelteLio
                             End If
                         End If
                         If retcode <> 0 Then
+                            ZalleFenAPI.ampFreeImage(pWorkImage)
+                            ZalleFenAPI.ampFreeImage(m_pWorkImage3)
+                            m_pWorkImage3 = IntPtr.Zero
                             GoTo ReadAgain
                         End If
 
@@ -396,7 +399,7 @@ Partial Public Class WelteLio
 
                     nCharacterCount = 0
                     nMatchCount = 0
-                    For nIndex = 0 To ampMICRInfo2.lastchar - 1
+                    For nIndex = 0 To Math.Min(ampMICRInfo2.lastchar, ampMICRInfo2.resultchar.Length) - 1
                         bytevar = ampMICRInfo2.resultchar(nIndex)
                         If bytevar = 42 Then
                             nMatchCount = nMatchCount + 1

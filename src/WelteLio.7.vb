@@ -221,7 +221,7 @@ Partial Public Class WelteLio
         ' Then initialize the reader part
         ampMICRInfoComplex.ZeroMemory()
         micrInfo.ZeroMemory()
-        StringToBytes(m_micr_szAppDirectory & "\\storage.dat", micrInfo.infile)
+        StringToBytes(m_micr_szAppDirectory & "\storage.dat", micrInfo.infile)
         StringToBytes("", micrInfo.outfile)
 
         ' pWorkImage2 is the caller's image and is only read from. pWorkImage is a separate buffer
@@ -279,6 +279,7 @@ Partial Public Class WelteLio
                         nRetCode = ZalleFenAPI.ampCreateColorWorkImage(pScaleImage, 0, 0, 0)
                     End If
                     If (nRetCode <> 0) Then
+                        ZalleFenAPI.ampFreeImage(pWorkImage)
                         GoTo ReadMICRRemit_FINISHED
                     End If
                     If (nBitDepth = 1) Then
@@ -290,6 +291,8 @@ Partial Public Class WelteLio
                         nRetCode = ZalleFenAPI.ampGrayInterpolate(pWorkImage2, pScaleImage)
                     End If
                     If (nRetCode <> 0) Then
+                        ZalleFenAPI.ampFreeImage(pScaleImage)
+                        ZalleFenAPI.ampFreeImage(pWorkImage)
                         GoTo ReadMICRRemit_FINISHED
                     End If
                     nSetupMICRPrep(prepInfo)

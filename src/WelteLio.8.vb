@@ -185,7 +185,7 @@ Partial Public Class WelteLio
         ampMicrInfo2.ZeroMemory()
 
 
-        StringToBytes(m_micr_szAppDirectory + "\\" + "storage.dat", ampMicrInfoWork.infile)
+        StringToBytes(m_micr_szAppDirectory + "\" + "storage.dat", ampMicrInfoWork.infile)
         StringToBytes("", ampMicrInfoWork.outfile)
         pInputImage = m_pWorkImage
         ' Without a work image nothing is read. Status 1 is returned and the outputs keep the
@@ -246,6 +246,8 @@ Partial Public Class WelteLio
                     End If
 
                     If (nError <> 0) Then
+                        ZalleFenAPI.ampFreeImage(pWorkImageScale)
+                        ZalleFenAPI.ampFreeImage(pWorkImage180)
                         GoTo ENDREADMICRREMITEX
                     End If
 
@@ -584,6 +586,7 @@ ENDREADMICRREMITEX:
             If (pOutputFrontImage <> IntPtr.Zero) Then
 
                 nError = ZalleFenAPI.ampFreeImage(pOutputFrontImage)
+                m_pImageArray(nFrontOutput) = IntPtr.Zero
                 If (nError <> 0) Then GoTo ENDREADCAMERA
 
                 nError = ZalleFenAPI.ampCreateWorkImage(pOutputFrontImage, 0, 0)
@@ -619,6 +622,7 @@ ENDREADMICRREMITEX:
             If (pOutputBackImage <> IntPtr.Zero) Then
 
                 nError = ZalleFenAPI.ampFreeImage(pOutputBackImage)
+                m_pImageArray(nBackOutput) = IntPtr.Zero
                 If (nError <> 0) Then GoTo ENDREADCAMERA
 
                 nError = ZalleFenAPI.ampCreateWorkImage(pOutputBackImage, 0, 0)

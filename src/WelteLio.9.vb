@@ -126,6 +126,7 @@ Partial Public Class WelteLio
                     ' call.
                     If (pOutputImage <> CType(0, IntPtr)) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputImage)
+                        Me.m_pImageArray(nFrontOutput) = CType(0, IntPtr)
                         ' A nonzero status converts to True and jumps straight to ErrorExit,
                         ' skipping the native read. Slots already reallocated stay reallocated.
                         If (hr) Then GoTo ErrorExit
@@ -154,6 +155,7 @@ Partial Public Class WelteLio
                     pOutputImageBack = Me.m_pImageArray(nBackOutput)
                     If (pOutputImageBack <> CType(0, IntPtr)) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputImageBack)
+                        Me.m_pImageArray(nBackOutput) = CType(0, IntPtr)
                         If (hr) Then GoTo ErrorExit
                         Dim nWidth As Integer = 0
                         Dim nLen As Integer = 0
@@ -183,6 +185,7 @@ Partial Public Class WelteLio
                     pOutputGrayImage = Me.m_pImageArray(nFrontGrayOutput)
                     If (pOutputGrayImage <> CType(0, IntPtr)) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputGrayImage)
+                        Me.m_pImageArray(nFrontGrayOutput) = CType(0, IntPtr)
                         If (hr) Then GoTo ErrorExit
                         Dim nWidth As Integer = 0
                         Dim nLen As Integer = 0
@@ -209,6 +212,7 @@ Partial Public Class WelteLio
                     pOutputGrayImageBack = Me.m_pImageArray(nBackGrayOutput)
                     If (pOutputGrayImageBack <> CType(0, IntPtr)) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputGrayImageBack)
+                        Me.m_pImageArray(nBackGrayOutput) = CType(0, IntPtr)
                         If (hr) Then GoTo ErrorExit
                         Dim nWidth As Integer = 0
                         Dim nLen As Integer = 0
@@ -558,6 +562,7 @@ ErrorExit:
                 ' each call leaves a fresh image in the slot.
                 If (pOutputImage <> CType(0, IntPtr)) Then
                     hr = ZalleFenAPI.ampFreeImage(pOutputImage)
+                    Me.m_pImageArray(nFrontOutput) = CType(0, IntPtr)
                     ' A nonzero status from the free or create jumps to ErrorExit and skips the
                     ' native read. Slots already replaced stay replaced.
                     If (hr) Then GoTo ErrorExit
@@ -586,6 +591,7 @@ ErrorExit:
                 pOutputImageBack = Me.m_pImageArray(nBackOutput)
                 If (pOutputImageBack <> CType(0, IntPtr)) Then
                     hr = ZalleFenAPI.ampFreeImage(pOutputImageBack)
+                    Me.m_pImageArray(nBackOutput) = CType(0, IntPtr)
                     If (hr) Then GoTo ErrorExit
                     Dim nWidth As Integer = 0
                     Dim nLen As Integer = 0

@@ -767,8 +767,8 @@ Partial Public Class WelteLio
             End If
             nSts = 3
         Else
-            ' The image comes only from hBitmap. The zero arguments are passed as fixed values.
-            nSts = ZalleFenAPI.ampLoadDIBSectionHandle(m_pWorkImage, hBitmap, 0, 0)
+            ' The image comes only from hBitmap, converted with the given style and threshold.
+            nSts = ZalleFenAPI.ampLoadDIBSectionHandle(m_pWorkImage, hBitmap, nStyle, nThreshold)
             If (nSts = 0) Then
                 If (m_nDebugTraceEnable <> 0) Then
                     DbgPrint(cFuncName + "ampLoadDIBSectionHandle passed." + vbCrLf)
@@ -796,12 +796,15 @@ Partial Public Class WelteLio
         Dim bufferLen As Int32 = Marshal.SizeOf(byteBuffer(0)) * byteBuffer.Length
         Dim ptr As IntPtr = Marshal.AllocHGlobal(bufferLen)
         ' The bytes are copied to unmanaged memory so the native loader gets a fixed address. That
-        ' memory is freed once LoadImageBuffer returns.
+        ' memory is freed once LoadImageBuffer returns or throws.
         Marshal.Copy(byteBuffer, 0, ptr, byteBuffer.Length)
 
-        Dim result As Integer = LoadImageBuffer(ptr, options, fileType, imageIndex, bufferLen)
-
-        Marshal.FreeHGlobal(ptr)
+        Dim result As Integer
+        Try
+            result = LoadImageBuffer(ptr, options, fileType, imageIndex, bufferLen)
+        Finally
+            Marshal.FreeHGlobal(ptr)
+        End Try
 
         Return result
     End Function
@@ -1179,8 +1182,10 @@ Partial Public Class WelteLio
                 Else
 
                     If (nResult = e_ampOCRBALPHANUM) Then
+                        Marshal.FreeHGlobal(lpBufferStart)
                         Throw New System.IO.FileNotFoundException("ampImage: SaveImageToMemoryTest - file not found")
                     ElseIf (nResult = 47 Or nResult = 71) Then
+                        Marshal.FreeHGlobal(lpBufferStart)
                         Throw New System.Exception("ampImage: SaveImageToMemoryTest - invalid argument")
                     End If
                 End If
@@ -1211,11 +1216,15 @@ EXIT_SWITCH:
         Dim ptr As IntPtr = Marshal.AllocHGlobal(bufferLen)
         Marshal.Copy(byteBuffer, 0, ptr, byteBuffer.Length)
 
-        Dim result As Int32 = SaveImageBuffer(ptr, bufferLen, options, fileType, pdwBufferUsed)
+        Dim result As Int32
+        Try
+            result = SaveImageBuffer(ptr, bufferLen, options, fileType, pdwBufferUsed)
 
-        'copy back into array
-        Marshal.Copy(ptr, byteBuffer, 0, byteBuffer.Length)
-        Marshal.FreeHGlobal(ptr)
+            'copy back into array
+            Marshal.Copy(ptr, byteBuffer, 0, byteBuffer.Length)
+        Finally
+            Marshal.FreeHGlobal(ptr)
+        End Try
 
         Return result
 

@@ -67,7 +67,7 @@ Partial Public Class WelteLio
     Public Const e_4STATEUSPS As Integer = 134217728
 
 
-    Public Const e_ALL As Integer = 134217728
+    Public Const e_ALL As Integer = &HFFFFFFF
 
     '//Region identifier for OCR-A algorithms
     Public Const e_ampOCRE13B As Integer = &H1

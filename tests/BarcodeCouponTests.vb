@@ -32,6 +32,9 @@ Public Class BarcodeCouponTests
         Assert.Equal("PART1", img.text)
         Assert.Equal(40, img.confidence)
         Assert.Throws(Of Exception)(Sub() img.index = 3)
+        img.symbologyMask = CUInt(WelteLio.e_ALL)
+        Assert.Equal(0, img.ScanBarCodes())
+        Assert.Equal(3, img.count)
 
         Assert.Equal(0, img.RotateImageToBuffer(90, 0))
         Assert.Equal(0, img.PasteImageFromBuffer(0))

@@ -40,6 +40,7 @@ Public Class VerifyTests
         Assert.Equal(ReadLine, szVerify)
         Assert.Equal(47, Verify(img, 2, ReadLine, szRead, szVerify))
         Assert.Equal("", szVerify)
+        Assert.Equal(47, Verify(img, 0, New String("1"c, 120), szRead, szVerify))
     End Sub
 
     <Fact>
@@ -84,6 +85,7 @@ Public Class VerifyTests
 
         Assert.Equal(47, img.VerifyMICRField(0, 5, "12345", szRead, nRead, szVerify, nVerify))
         Assert.Equal(47, img.VerifyMICRField(2, ReadLine.Length, ReadLine, szRead, nRead, szVerify, nVerify))
+        Assert.Equal(47, img.VerifyMICRField(0, 120, New String("1"c, 120), szRead, nRead, szVerify, nVerify))
         Assert.Equal({"", ""}, {szRead, szVerify})
     End Sub
 
