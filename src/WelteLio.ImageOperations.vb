@@ -176,7 +176,7 @@ Partial Public Class WelteLio
       End If
 
     Else
-      If rcVal = e_ampOCRBALPHANUM Then
+      If rcVal = 96 Then
         Throw New System.Exception("ampImage: SaveImageToMemory - file not found")
       End If
 
@@ -326,11 +326,11 @@ Partial Public Class WelteLio
                                           imageMaxHeight, _
                                           pixelBitDepth)
 
-        ' Grey sources are quick-scaled and then mirrored with MICR_YROI_INDEX. The mirror step
+        ' Grey sources are quick-scaled and then mirrored about the X axis. The mirror step
         ' runs only if the scale succeeded.
         zallefenStatus = ampGrayQuickScaleImage(m_pWorkImage, m_pScaledWorkImage)
         If (zallefenStatus = 0) Then
-          zallefenStatus = ampGrayMirrorImage(m_pScaledWorkImage, MICR_YROI_INDEX)
+          zallefenStatus = ampGrayMirrorImage(m_pScaledWorkImage, Asc("X"))
         End If
       End If
     End If

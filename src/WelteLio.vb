@@ -6,16 +6,6 @@ Imports Microsoft.VisualBasic.FileIO
 
 Partial Public Class WelteLio
 
-    ''' <summary>
-    ''' 524288 bytes, the fixed unmanaged buffer size used by SaveImageToMemoryTest.
-    ''' </summary>
-    Public Const e_FSB As Int32 = &H80000
-    ''' <summary>
-    ''' The load and save routines map a status equal to this value to a "file not found" exception.
-    ''' </summary>
-    Public Const e_ampOCRBALPHANUM As Int32 = 96
-    Public Const e_ampOCRAALPHANUM As Int32 = 12
-
 #Region "Declare Protected variables"
     '// Global variables
     Protected m_pWorkImage As IntPtr
@@ -556,7 +546,7 @@ Partial Public Class WelteLio
                 '/////////////////////////////////////////////////////////////////////////////
             Else
                 ' error
-                If (nSts = e_ampOCRBALPHANUM) Then
+                If (nSts = 96) Then
                     Throw New System.Exception(cFuncName + "file not found")
                 ElseIf (nSts = 47) Then
                     Throw New System.Exception(cFuncName + "invalid argument")
@@ -597,7 +587,7 @@ Partial Public Class WelteLio
             End If
         Else
             ' error
-            If (nSts = e_ampOCRBALPHANUM) Then
+            If (nSts = 96) Then
                 Throw New System.Exception(cFuncName + "file not found")
             ElseIf (nSts = 47) Then
                 Throw New System.Exception(cFuncName + "invalid argument")
@@ -643,7 +633,7 @@ Partial Public Class WelteLio
                 End If
             Else
                 ' error
-                If (nResult = e_ampOCRBALPHANUM) Then
+                If (nResult = 96) Then
                     Throw New System.Exception("ClearImage: file not found")
                 ElseIf (nResult = 47 Or nResult = 71) Then
                     Throw New System.Exception("ClearImage: invalid argument")
@@ -905,7 +895,7 @@ Partial Public Class WelteLio
                 '/////////////////////////////////////////////////////////////////////////////
             Else
                 ' error
-                If (nResult = e_ampOCRBALPHANUM) Then
+                If (nResult = 96) Then
                     Throw New System.Exception("ampImage: LoadImageFromMemory - file not found.")
                 ElseIf (nResult = 47) Then
                     Throw New System.Exception("ampImage: LoadImageFromMemory - invalid argument.")
@@ -1052,7 +1042,7 @@ Partial Public Class WelteLio
                 End If
             Else
                 ' error
-                If (nResult = e_ampOCRBALPHANUM) Then
+                If (nResult = 96) Then
                     Throw New System.Exception("SaveImage: file not found")
                 ElseIf (nResult = 47 Or nResult = 71) Then
                     Throw New System.Exception("SaveImage: invalid argument")
@@ -1085,7 +1075,7 @@ Partial Public Class WelteLio
                 End If
             Else
                 ' error
-                If (nResult = e_ampOCRBALPHANUM) Then
+                If (nResult = 96) Then
                     Throw New System.Exception("SaveImageEx: file not found")
                 ElseIf nResult = 47 Or nResult = 71 Then
                     Throw New System.Exception("SaveImageEx: invalid argument")
@@ -1112,6 +1102,7 @@ Partial Public Class WelteLio
 
         ' defaults
         Const cFuncName As String = "SaveImageToMemoryTest: "
+        Const cBufferSize As Int32 = &H80000
         Dim fStream As System.IO.FileStream
 
         nResult = 0
@@ -1120,7 +1111,7 @@ Partial Public Class WelteLio
         '/////////////////////////////////////////////////////////////////////////////
 
         ' allocate memory in unmanaged heap
-        lpBufferStart = Marshal.AllocHGlobal(e_FSB)
+        lpBufferStart = Marshal.AllocHGlobal(cBufferSize)
         If (lpBufferStart = IntPtr.Zero) Then
             nResult = 1
         Else
@@ -1130,7 +1121,7 @@ Partial Public Class WelteLio
                     DbgPrint(cFuncName + "CheckWorkImage passed." + vbCrLf)
                 End If
 
-                nResult = SaveImageBuffer(lpBufferStart, e_FSB, options, fileType, pdwBufferUsed)
+                nResult = SaveImageBuffer(lpBufferStart, cBufferSize, options, fileType, pdwBufferUsed)
 
                 ' Status 24 is handled like success. The bytes reported as used are still written
                 ' to the file, and 24 is returned without an exception.
@@ -1181,7 +1172,7 @@ Partial Public Class WelteLio
                     End If
                 Else
 
-                    If (nResult = e_ampOCRBALPHANUM) Then
+                    If (nResult = 96) Then
                         Marshal.FreeHGlobal(lpBufferStart)
                         Throw New System.IO.FileNotFoundException("ampImage: SaveImageToMemoryTest - file not found")
                     ElseIf (nResult = 47 Or nResult = 71) Then

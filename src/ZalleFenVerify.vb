@@ -107,7 +107,7 @@ Public Class ZalleFenVerify
     Protected m_nCompleteThreads As Integer = 0
     Protected m_nWorkingThreads As Integer = 0
     Protected m_nCombo As Integer = 0
-    Protected m_nComboChars As Integer = TPVTIMEOUT
+    Protected m_nComboChars As Integer = 12
     Protected m_nNoRules As Integer = 0     '  number of rules
     'input parameters
     Protected m_nDo180 As Integer = 0           '//  Rotate 180 degrees?
@@ -688,7 +688,7 @@ Public Class ZalleFenVerify
         m_nMinorErrors = schVerifyControl.nMinorErrors
         ' The engine output is copied over the caller's input work image only when all of these
         ' hold:
-        If (((nVerifyMode = 2) Or (nVerifyMode = 3)) And (schVerifyControl.nAmpStat = VPOP_INITIAL) And (m_nCatErrors = VPOP_INITIAL) And (m_nMinorErrors = VPOP_INITIAL) And (m_nDoImageUpdate > 0) And (schVerifyControl.pWOutput <> IntPtr.Zero) And (m_pWInput <> IntPtr.Zero)) Then
+        If (((nVerifyMode = 2) Or (nVerifyMode = 3)) And (schVerifyControl.nAmpStat = 0) And (m_nCatErrors = 0) And (m_nMinorErrors = 0) And (m_nDoImageUpdate > 0) And (schVerifyControl.pWOutput <> IntPtr.Zero) And (m_pWInput <> IntPtr.Zero)) Then
             nTemp = ampCopyImage(schVerifyControl.pWOutput, m_pWInput)
         End If
 
@@ -802,8 +802,8 @@ Public Class ZalleFenVerify
         dwStartTime = (dt - New Date(1970, 1, 1, 0, 0, 0, 0)).TotalMilliseconds / 10
         '//
         pmtCtrl.nCompletionStatus = TSWORKING
-        nCatastrophicErrors = VPOP_INITIAL      '//  Catastrophic error count
-        nMinorErrors = VPOP_INITIAL             '//  Minor error count
+        nCatastrophicErrors = 0      '//  Catastrophic error count
+        nMinorErrors = 0             '//  Minor error count
         pmtCtrl.nCatErrors = nCatastrophicErrors
         pmtCtrl.nMinorErrors = nMinorErrors
         szInputFilename = pmtCtrl.strInputFilename

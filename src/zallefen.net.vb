@@ -57,6 +57,7 @@ Partial Public Class WelteLio
     Public Const e_39_NOSS As Integer = 65536
     Public Const e_Planet As Integer = 131072
     Public Const e_DMatrix As Integer = 262144
+    Public Const e_FSB As Integer = 524288
     Public Const e_MAT25 As Integer = 1048576
     Public Const e_FSB_AUSN As Integer = 2097152
     Public Const e_FSB_AUSC As Integer = 4194304
@@ -76,12 +77,14 @@ Partial Public Class WelteLio
     Public Const e_ampOCRCMC7LINE As Integer = &H3
     Public Const e_ampOCRANUM As Integer = &H4
     Public Const e_ampOCRANUMSPEC As Integer = &H8
+    Public Const e_ampOCRAALPHANUM As Integer = &HC
     Public Const e_ampOCRAALPHANUMSPEC As Integer = &H10
     Public Const e_ampOCRAEURO As Integer = &H14
 
     '//Region identifier for OCR-B algorithms
     Public Const e_ampOCRBNUM As Integer = &H20
     Public Const e_ampOCRBNUMSPEC As Integer = &H40
+    Public Const e_ampOCRBALPHANUM As Integer = &H60
     Public Const e_ampOCRBALPHANUMSPEC As Integer = &H80
     Public Const e_ampOCRBEURO As Integer = &HA0
 
@@ -123,9 +126,9 @@ Partial Public Class WelteLio
     Protected m_barcodePartial As Boolean = False
 
     'Variables for settings
-    Protected m_barcodeMaxCharCount As Integer = FILTERTYPEMIN
+    Protected m_barcodeMaxCharCount As Integer = 200
     Protected m_barcodeMaxToScan As Integer = 100
-    Protected m_barcodeMaxScanTime As Integer = FILTERTYPEMIN
+    Protected m_barcodeMaxScanTime As Integer = 200
 
     '/* Image status variables to control work flow in the DLL */
     Protected m_nAutoPrepEnable As Integer = 0
@@ -153,14 +156,14 @@ Partial Public Class WelteLio
     Protected m_micr_nRules As Integer = 0
     Protected m_micr_nMinCon As Integer = 80
     Protected m_micr_nDoImageRepair As Integer = 0
-    Protected m_micr_lMaxTime As Integer = FILTERTYPEMIN
+    Protected m_micr_lMaxTime As Integer = 200
     Protected m_micr_StartTime As Integer = 0
 
     '//
     '//	Public Enhanced MICR stuff
     '//
     Protected m_micr_nCombo As Integer = 0
-    Protected m_micr_nComboChars As Integer = e_ampOCRAALPHANUM
+    Protected m_micr_nComboChars As Integer = 12
     Protected m_micr_dblTimeout As Double = 2.0
     Protected m_micr_dblCropDistance As Double = 0.0
     Protected m_micr_nCustomTrans As Integer = 0
