@@ -542,7 +542,7 @@ Exit_Function:
 
         ' The getters treat -2 as "not scanned". -1 lets them pass after a scan even though no
         ' result has been chosen through the index property yet.
-        m_barcodeIndex = -1
+        m_barcodeIndex = ampBARCODES_ARE_SCANNED
 
         Return nResult
 
@@ -689,7 +689,7 @@ Exit_Function:
                 DbgPrint("put_index: m_barcodeIndex = " & m_barcodeIndex.ToString() & vbNewLine)
             End If
 
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: put_index - barcodes not scanned.")
             End If
 
@@ -711,7 +711,7 @@ Exit_Function:
 
     Public ReadOnly Property partial_() As Boolean
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_partial - barcodes not scanned.")
             End If
             Return m_barcodePartial
@@ -722,7 +722,7 @@ Exit_Function:
     ''' </summary>
     Public ReadOnly Property count() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_count - barcodes not scanned.")
             End If
             Return m_pageInfo.BarsRead
@@ -730,14 +730,14 @@ Exit_Function:
     End Property
     Public ReadOnly Property partialCount() As Integer
         Get
-            If (m_barcodeIndex = -2) Then Throw New Exception("ampImage: get_partialCount - barcodes not scanned.")
+            If (m_barcodeIndex = ampBARCODES_NOT_SCANNED) Then Throw New Exception("ampImage: get_partialCount - barcodes not scanned.")
             If (m_nDebugTraceEnable) Then DbgPrint("get_partialCount: Returning m_pageInfo.PartialsRead = " & m_pageInfo.PartialsRead.ToString() & vbNewLine)
             Return m_pageInfo.PartialsRead
         End Get
     End Property
     Public ReadOnly Property numberTested() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_numberTested - barcodes not scanned.")
             End If
             Return m_pageInfo.TestedBarComponents
@@ -745,7 +745,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property text() As String
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_text - barcodes not scanned.")
             End If
             ' An empty text is treated as an error rather than returned.
@@ -757,7 +757,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property symbology() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_symbology - barcodes not scanned.")
             End If
             Return m_barcodeInfo.Symbology
@@ -765,7 +765,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property confidence() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_confidence - barcodes not scanned.")
             End If
             Return m_barcodeInfo.ConfValue
@@ -773,7 +773,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property reversed() As Boolean
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_reversed - barcodes not scanned.")
             End If
             Return m_barcodeInfo.Reversed <> 0
@@ -781,7 +781,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property rotated() As Boolean
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_rotated - barcodes not scanned.")
             End If
             Return m_barcodeInfo.rotated <> 0
@@ -789,7 +789,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property checkSum1() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_checkSum1 - barcodes not scanned.")
             End If
             Return m_barcodeInfo.Check1
@@ -797,7 +797,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property checkSum2() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_checkSum2 - barcodes not scanned.")
             End If
             Return m_barcodeInfo.Check2
@@ -805,7 +805,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property barWidth() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_barWidth - barcodes not scanned.")
             End If
             Return m_barcodeInfo.dx
@@ -813,7 +813,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property barHeight() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_barHeight - barcodes not scanned.")
             End If
             Return m_barcodeInfo.dy
@@ -821,7 +821,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property xOrigin() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_xOrigin - barcodes not scanned.")
             End If
             Return m_barcodeInfo.X
@@ -829,7 +829,7 @@ Exit_Function:
     End Property
     Public ReadOnly Property yOrigin() As Integer
         Get
-            If m_barcodeIndex = -2 Then
+            If m_barcodeIndex = ampBARCODES_NOT_SCANNED Then
                 Throw New Exception("ampImage: get_yOrigin - barcodes not scanned.")
             End If
             Return m_barcodeInfo.Y

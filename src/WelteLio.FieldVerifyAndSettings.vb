@@ -179,7 +179,7 @@ Partial Public Class WelteLio
                     Call DbgPrint("Performing Unknown Verify " & vbCrLf)
                 End If
             End If
-			nStatus = m_AMPVerify.amptpRunVerify(nMode, 2)
+			nStatus = m_AMPVerify.amptpRunVerify(nMode, ZalleFenVerify.VPSOURCE_WORKIMAGE)
 			If (m_nDebugTraceEnable <> 0) Then
 				Call DbgPrint("      Verify output status = " & nStatus.ToString() & vbCrLf)
 			End If

@@ -1136,11 +1136,11 @@ Partial Public Class WelteLio
           Case 3
             ' nValue1 = 0 selects operation 6, 1 selects 7, and any other value selects 8.
             If (nValue1 = 0) Then
-              zallefenStatus = ampGreyImageProcess(m_pWorkImage, 6)
+              zallefenStatus = ampGreyImageProcess(m_pWorkImage, GREYOP_LOTHRESH)
             ElseIf (nValue1 = 1) Then
-              zallefenStatus = ampGreyImageProcess(m_pWorkImage, 7)
+              zallefenStatus = ampGreyImageProcess(m_pWorkImage, GREYOP_MEDTHRESH)
             Else
-              zallefenStatus = ampGreyImageProcess(m_pWorkImage, 8)
+              zallefenStatus = ampGreyImageProcess(m_pWorkImage, GREYOP_HITHRESH)
             End If
 
             If (zallefenStatus = 0) Then

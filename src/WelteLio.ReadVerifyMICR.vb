@@ -805,8 +805,9 @@ ExitTag:
                 End If
             End If
 
-            ' The mode is shifted by 2 before being passed, so 0 becomes 2 and 1 becomes 3.
-            nReturnValue = m_AMPVerify.amptpRunVerify(nMode + 2, 2)
+            ' The mode is shifted onto the verify modes, so 0 becomes VP_MICRVERIFYMODE and 1
+            ' becomes VP_IRDVERIFYMODE.
+            nReturnValue = m_AMPVerify.amptpRunVerify(nMode + ZalleFenVerify.VP_MICRVERIFYMODE, ZalleFenVerify.VPSOURCE_WORKIMAGE)
             If Not (m_nDebugTraceEnable = 0) Then
                 Call DbgPrint("      Verify output status = " & nReturnValue.ToString & vbCrLf)
             End If

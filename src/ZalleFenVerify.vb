@@ -688,7 +688,7 @@ Public Class ZalleFenVerify
         m_nMinorErrors = schVerifyControl.nMinorErrors
         ' The engine output is copied over the caller's input work image only when all of these
         ' hold:
-        If (((nVerifyMode = 2) Or (nVerifyMode = 3)) And (schVerifyControl.nAmpStat = 0) And (m_nCatErrors = 0) And (m_nMinorErrors = 0) And (m_nDoImageUpdate > 0) And (schVerifyControl.pWOutput <> IntPtr.Zero) And (m_pWInput <> IntPtr.Zero)) Then
+        If (((nVerifyMode = VP_MICRVERIFYMODE) Or (nVerifyMode = VP_IRDVERIFYMODE)) And (schVerifyControl.nAmpStat = 0) And (m_nCatErrors = 0) And (m_nMinorErrors = 0) And (m_nDoImageUpdate > 0) And (schVerifyControl.pWOutput <> IntPtr.Zero) And (m_pWInput <> IntPtr.Zero)) Then
             nTemp = ampCopyImage(schVerifyControl.pWOutput, m_pWInput)
         End If
 
