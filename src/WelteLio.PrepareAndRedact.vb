@@ -5,12 +5,6 @@ Partial Public Class WelteLio
 
     Protected m_RedactResult As ZalleFenAPI.ampREDACTINFO
 
-#Region "NonClassFunctions"
-#End Region 'Just place holder for the locations of these functions.
-
-#Region "ClassImageFunctions"
-#End Region 'Just place holder for the locations of these functions.
-
 #Region "ClassMICRFunctions"
     ''' <summary>
     ''' Runs ampPrepMicr from one image buffer into another. Buffer number -1 is the main work
@@ -170,9 +164,9 @@ GetOut:
 
     End Function
 
-#End Region 'Just place holder for the locations of these functions.
+#End Region
 
-#Region "ClassAutoRedactFunctions"
+#Region "ClassPrepFunctions"
     ''' <summary>
     ''' Edge-preps an image of 8 bits or more with ampSobelEdgePrepEx and returns the glyph
     ''' count and glyph box. Buffer numbers follow the same -1 and 0 to 9 rule as
@@ -532,9 +526,9 @@ GetOut:
 
     End Function
 
-#End Region 'Just place holder for the locations of these functions.
+#End Region
 
-#Region "ClassCleanupFunctions"
+#Region "ClassAutoRedactFunctions"
     ''' <summary>
     ''' These getters copy fields of m_RedactResult as the last ReadAutoRedact left them.
     ''' Nothing here checks that the read succeeded, and before any read they hold the
@@ -720,10 +714,6 @@ GetOut:
         nRedactCount = nFoundRedactCount
         Return Status
     End Function
-#End Region 'Just place holder for the locations of these functions.
-
-#Region "ClassStructureFunctions"
-#End Region 'Just place holder for the locations of these setters and getters.
-
+#End Region
 
 End Class

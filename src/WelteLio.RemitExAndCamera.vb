@@ -7,7 +7,7 @@ Imports System.Security.Permissions
 
 Partial Public Class WelteLio
 
-#Region "ampImageAPI"
+#Region "Camera results"
 
 
 
@@ -21,7 +21,7 @@ Partial Public Class WelteLio
 #End Region
 
 
-#Region "WelteLios"
+#Region "Remittance and camera methods"
 
 
     ''' <summary>

@@ -1194,7 +1194,7 @@ EXIT_SWITCH:
     End Function
 
 
-#Region "SaveImageToMemory - CLR Managed Byte[] (Uses SaveImageBuf32"
+#Region "SaveImageToMemory - CLR Managed Byte[] (Uses SaveImageBuffer)"
     '/////////////////////////////////////////////////////////////////////////////
     '  Purpose : Save image to a memory buffer
     '  Returns : int 0 for success status
