@@ -115,15 +115,15 @@ Partial Public Class WelteLio
 
         ' Temporary variables
         Dim pWork As IntPtr
-        ' Despite its name, this carries the back image pointer. It is the second argument to the
-        ' library. IntPtr.Zero tells the library that no back image is provided.
-        Dim pDownscale As IntPtr
+        ' The back image pointer, the second argument to the library. IntPtr.Zero tells the
+        ' library that no back image is provided.
+        Dim pBack As IntPtr
 
         ' initialize function local variables
         nStatus = 0
 
         pWork = IntPtr.Zero
-        pDownscale = IntPtr.Zero
+        pBack = IntPtr.Zero
 
         ' Dump pre-call parameter values to the trace file
 
@@ -156,9 +156,9 @@ Partial Public Class WelteLio
         If nBackInput = -1 Then               ' -1 specifies no back image
             ' -1 for the back input is not an error. It passes IntPtr.Zero so the library works on
             ' the front image alone.
-            pDownscale = IntPtr.Zero
+            pBack = IntPtr.Zero
         ElseIf nBackInput >= 0 And nBackInput <= 9 Then ' otherwise specifies index into array
-            pDownscale = m_pImageArray(nBackInput)
+            pBack = m_pImageArray(nBackInput)
         Else
             If m_nDebugTraceEnable Then
                 DbgPrint("      Error - Illegal back input buffer. " & vbCrLf)
@@ -169,7 +169,7 @@ Partial Public Class WelteLio
         End If
 
         ' Call the library
-        nStatus = ZalleFenAPI.ampDetectCoupon(pWork, pDownscale, nForceResolution, _
+        nStatus = ZalleFenAPI.ampDetectCoupon(pWork, pBack, nForceResolution, _
                                          nFieldsCount, _
                                          pnDetected, pnRotated180, pnSide, _
                                          nFieldType1, _
@@ -239,13 +239,13 @@ Partial Public Class WelteLio
 
         Dim nStatus As Integer
 
-        Dim work_nPlanes As Integer
+        Dim work_nMaxHeight As Integer
         Dim work_nImageWidth As Integer
         Dim work_nImageHeight As Integer
-        Dim work_nSPP As Integer
-        Dim work_nBPC As Integer
-        Dim work_nResType As Integer
-        Dim work_nColorType As Integer
+        Dim work_nLeft As Integer
+        Dim work_nTop As Integer
+        Dim work_nMaxWidth As Integer
+        Dim work_nBitDepth As Integer
 
         If m_nDebugTraceEnable Then
             DbgPrint("You have called GetRunsInfo!" & vbCrLf)
@@ -278,17 +278,17 @@ Partial Public Class WelteLio
         ' get the image metrics
         nStatus = ZalleFenAPI.ampGetGrayImageMetrics(pWork, work_nImageWidth, _
                                                 work_nImageHeight, _
-                                                work_nSPP, work_nBPC, _
-                                                work_nResType, _
-                                                work_nPlanes, work_nColorType)
+                                                work_nLeft, work_nTop, _
+                                                work_nMaxWidth, _
+                                                work_nMaxHeight, work_nBitDepth)
 
         Dim pTempGrayImage As IntPtr
         Dim pTempBilevelImage As IntPtr
 
-        ' Color types below 8 are analysed directly. Types 8 and above are treated as grayscale
+        ' Depths below 8 are analysed directly. Depths of 8 and above are treated as grayscale
         ' and go through a temporary copy. If the metrics call fails, its status is overwritten
-        ' below and work_nColorType stays 0, so the direct path is taken.
-        If work_nColorType < 8 Then
+        ' below and work_nBitDepth stays 0, so the direct path is taken.
+        If work_nBitDepth < 8 Then
             ' -----
             ' Original process the image
             '       convert only if grayscale by thresholding (flags = 7, default)

@@ -22,12 +22,12 @@ Partial Public Class WelteLio
         Dim i As Integer
         Dim max_x As Integer
         Dim max_y As Integer
-        Dim nBottom As Integer
-        Dim nRight As Integer
+        Dim nMaxHeight As Integer
+        Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
         Dim PrepInfo As New ZalleFenAPI.ampPrepInfo
-        Dim x, y As Integer
-        Dim height, width As Integer
+        Dim nWidth, nHeight As Integer
+        Dim nLeft, nTop As Integer
 
         If (m_nDebugTraceEnable <> 0) Then DbgPrint("You have called PrepareMICRImage!" & vbCrLf)
 
@@ -58,7 +58,7 @@ Partial Public Class WelteLio
             End If
 
 
-            Status = ZalleFenAPI.ampGetGrayImageMetrics(pSourceWorkimage, x, y, height, width, nRight, nBottom, pixelDepth)
+            Status = ZalleFenAPI.ampGetGrayImageMetrics(pSourceWorkimage, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, pixelDepth)
 
             If Status <> 0 Then
                 If m_nDebugTraceEnable <> 0 Then DbgPrint("      Error - unable to determine pixel depth of the source image. " & vbCrLf)
@@ -182,14 +182,14 @@ GetOut:
         Dim LastError As String = ""
         Dim max_x As Integer
         Dim max_y As Integer
-        Dim nBottom As Integer
-        Dim nRight As Integer
+        Dim nMaxHeight As Integer
+        Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
         Dim PrepInfo As New ZalleFenAPI.ampPrepInfo
-        Dim x As Integer
-        Dim y As Integer
-        Dim height As Integer
-        Dim width As Integer
+        Dim nWidth As Integer
+        Dim nHeight As Integer
+        Dim nLeft As Integer
+        Dim nTop As Integer
         Dim pSourceWorkImage As System.IntPtr = IntPtr.Zero
         Dim pDestWorkImage As System.IntPtr = IntPtr.Zero
         Dim nFoundGlyphCount As Integer
@@ -256,7 +256,7 @@ GetOut:
                 Throw New System.Exception("ampImage: PrepareImage - illegal source input buffer.")
             End If
 
-            Status = ZalleFenAPI.ampGetGrayImageMetrics(pSourceWorkImage, x, y, height, width, nRight, nBottom, pixelDepth)
+            Status = ZalleFenAPI.ampGetGrayImageMetrics(pSourceWorkImage, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, pixelDepth)
 
             If Status <> 0 Then
                 If m_nDebugTraceEnable <> 0 Then DbgPrint("      Error - unable to determine pixel depth of the source image. " & vbCrLf)
@@ -371,13 +371,13 @@ GetOut:
         Dim LastError As String = ""
         Dim max_x As Integer
         Dim max_y As Integer
-        Dim nBottom As Integer
-        Dim nRight As Integer
+        Dim nMaxHeight As Integer
+        Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
-        Dim x As Integer
-        Dim y As Integer
-        Dim height As Integer
-        Dim width As Integer
+        Dim nWidth As Integer
+        Dim nHeight As Integer
+        Dim nLeft As Integer
+        Dim nTop As Integer
         Dim pSourceWorkImage As System.IntPtr = IntPtr.Zero
         Dim pDestWorkImage As System.IntPtr = IntPtr.Zero
 
@@ -421,7 +421,7 @@ GetOut:
                 Throw New System.Exception("ampImage: PrepareCouponImage - illegal source input buffer.")
             End If
 
-            Status = ZalleFenAPI.ampGetGrayImageMetrics(pSourceWorkImage, x, y, height, width, nRight, nBottom, pixelDepth)
+            Status = ZalleFenAPI.ampGetGrayImageMetrics(pSourceWorkImage, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, pixelDepth)
 
             If Status <> 0 Then
                 If m_nDebugTraceEnable <> 0 Then DbgPrint("      Error - unable to determine pixel depth of the source image. " & vbCrLf)
@@ -600,7 +600,7 @@ GetOut:
         Dim ImageType As String = ""
         Dim intMicrCount As Integer = 0
         Dim currentChar As Byte
-        Dim ScotCount As Integer
+        Dim RejectCount As Integer
         Dim CharCount As Integer
         Dim nTotalGood As Integer
         Dim nCharRedactCount As Integer
@@ -637,7 +637,7 @@ GetOut:
             nStrength = 0
             nTotalGood = TOTALGOODINIT
             CharCount = 0
-            ScotCount = 0
+            RejectCount = 0
             nCharRedactCount = 0
             intMicrCount = 0
             ' The parameters are set after ZeroMemory and the file names, so the clearing does
@@ -668,21 +668,21 @@ GetOut:
                 micrInfo.resultchar(i) = 0
 
                 CharCount = 0
-                ScotCount = 0
-                ' Bytes equal to &H2A are counted in ScotCount, spaces are skipped, and every
+                RejectCount = 0
+                ' Bytes equal to &H2A are counted in RejectCount, spaces are skipped, and every
                 ' other byte before lastchar counts in CharCount. For "12 34*" that gives a
-                ' CharCount of 4 and a ScotCount of 1.
+                ' CharCount of 4 and a RejectCount of 1.
                 For i = 0 To Math.Min(micrInfo.lastchar, micrInfo.resultchar.Length) - 1
                     currentChar = micrInfo.resultchar(i)
                     If currentChar = &H2A Then
-                        ScotCount = ScotCount + 1
+                        RejectCount = RejectCount + 1
                     ElseIf currentChar = &H20 Then
                     Else
                         CharCount = CharCount + 1
                     End If
                 Next i
 
-                nCharRedactCount = CharCount - ScotCount
+                nCharRedactCount = CharCount - RejectCount
 
                 'Store off the MICR results for later reference.
                 m_ampMICRInfo = micrInfo

@@ -105,8 +105,8 @@ Partial Public Class WelteLio
         Dim nIndex As Integer
 
 
-        Dim nMatchCount, nCharacterCount, nCombinedMatchCount As Integer
-        Dim nMaxCharacterCount As Integer
+        Dim nRejectCount, nCharacterCount, nPendingRejectCount As Integer
+        Dim nPreparedScore As Integer
         Dim nPendingCharacterCount As Integer
 
         Dim nGoodScore As Integer
@@ -118,19 +118,19 @@ Partial Public Class WelteLio
         ampPrep = New ZalleFenAPI.ampPrepInfo()
         Dim nMICRAreaRetCode As Integer
 
-        Dim nNewBit As Integer
+        Dim nImagePassed As Integer
 
-        Dim nResolutionX As Integer
-        Dim nResolutionY As Integer
+        Dim nLeft2 As Integer
+        Dim nTop2 As Integer
         Dim nImageResolutionX, nImageResolutionY As Integer
-        Dim nMetricBits As Integer
-        Dim nMetricColor As Integer
+        Dim nMaxWidth2 As Integer
+        Dim nMaxHeight2 As Integer
 
         Dim nWidth2, nHeight2, nBPP As Integer
-        Dim nPages As Integer
+        Dim nBPP2 As Integer
 
-        Dim m_pWorkImage2 As IntPtr
-        Dim m_pWorkImage3 As IntPtr
+        Dim pWorkImage2 As IntPtr
+        Dim pWorkImage3 As IntPtr
 
 
 
@@ -138,7 +138,7 @@ Partial Public Class WelteLio
         nTop = 0
         nWidth = 0
         nHeight = 0
-        nNewBit = 0
+        nImagePassed = 0
         ' Outputs from the previous page are reset on every call, so a failed read cannot
         ' report stale skew or flags.
         ReadMICRPage = 0
@@ -214,7 +214,7 @@ Partial Public Class WelteLio
             m_ampMICRInfo.Resolution = -1
         End If
 
-        m_pWorkImage3 = IntPtr.Zero
+        pWorkImage3 = IntPtr.Zero
 
         'MICR Info structure has character tables. Initialize them
         ampMICRInfo1.Initialize()
@@ -230,7 +230,7 @@ Partial Public Class WelteLio
         StringToBytes("", ampMICRInfo2.outfile)
 
         ' Copies the handle only. Both variables refer to the same native page image.
-        m_pWorkImage2 = m_pWorkImage
+        pWorkImage2 = m_pWorkImage
 
         ' With no page image loaded, the method returns 1 and reads nothing.
         If m_pWorkImage = IntPtr.Zero Then
@@ -239,12 +239,12 @@ Partial Public Class WelteLio
             retcode = 0
             nMICRAreaRetCode = 1
             nPendingCharacterCount = 0
-            nCombinedMatchCount = 0
+            nPendingRejectCount = 0
             nGoodScore = TOTALGOODINIT
             nCharacterCount = 0
-            nMatchCount = 0
-            nMaxCharacterCount = 0
-            nNewBit = 0
+            nRejectCount = 0
+            nPreparedScore = 0
+            nImagePassed = 0
 
 
             ' A value of -1 enables a first read on the unmodified page. Its score is then
@@ -252,7 +252,7 @@ Partial Public Class WelteLio
             If m_micr_nCombo = -1 Then
 
                 nSetupMICRParam(ampMICRInfo1)
-                retcode = ZalleFenAPI.ampReadMicrPage(m_pWorkImage2, ampMICRInfo1, nLeft, nTop, nWidth, nHeight)
+                retcode = ZalleFenAPI.ampReadMicrPage(pWorkImage2, ampMICRInfo1, nLeft, nTop, nWidth, nHeight)
                 ' Capture the returned coordinates irrespective of the rerult( in case of GetMicr this will typically
                 ' overwrite the previously learnt coordinates). The learnt coordinates will be used in doing GetMicr
                 m_micr_nRegionLeft = nLeft
@@ -276,16 +276,16 @@ Partial Public Class WelteLio
                     ampMICRInfo1.resultchar(nPendingChars) = 0
                     For nIndex = 0 To Math.Min(ampMICRInfo1.lastchar, ampMICRInfo1.resultchar.Length) - 1
                         bytevar = ampMICRInfo1.resultchar(nIndex)
-                        ' Byte 42 is an asterisk and counts as a match. Byte 32 is a space and
+                        ' Byte 42 is an asterisk and counts as a reject. Byte 32 is a space and
                         ' is ignored. Every other byte adds to the character count.
                         If bytevar = 42 Then
-                            nCombinedMatchCount = nCombinedMatchCount + 1
+                            nPendingRejectCount = nPendingRejectCount + 1
                         ElseIf bytevar <> 32 Then
                             nPendingCharacterCount = nPendingCharacterCount + 1
                         End If
                     Next nIndex
-                    nGoodScore = nPendingCharacterCount - nCombinedMatchCount
-                    If (nPendingCharacterCount > m_micr_nComboChars And nCombinedMatchCount = 0) Or (nPendingCharacterCount = 0 And nCombinedMatchCount = 0 And m_micr_nMICRFilterEnable = 0 And m_micr_nRotate = 0) Then
+                    nGoodScore = nPendingCharacterCount - nPendingRejectCount
+                    If (nPendingCharacterCount > m_micr_nComboChars And nPendingRejectCount = 0) Or (nPendingCharacterCount = 0 And nPendingRejectCount = 0 And m_micr_nMICRFilterEnable = 0 And m_micr_nRotate = 0) Then
                         nMICRAreaRetCode = 0
                     End If
 
@@ -295,28 +295,28 @@ Partial Public Class WelteLio
                 If nMICRAreaRetCode = 0 Then
                     m_ampMICRInfo = ampMICRInfo1
                     m_micr_nDoneCombo = 1
-                    GoTo ReadAgain
+                    GoTo ExitTag
                 End If
             End If
-            ' Second pass: a working copy of the page is built in m_pWorkImage3 with the same
+            ' Second pass: a working copy of the page is built in pWorkImage3 with the same
             ' depth as the source. 1 bit per pixel gives a bilevel image, up to 8 gives gray,
             ' and anything deeper gives colour.
             If nMICRAreaRetCode <> 0 Then
-                retcode = ZalleFenAPI.ampGetGrayImageMetrics(m_pWorkImage2, nWidth2, nHeight2, nResolutionX, nResolutionY, nMetricBits, nMetricColor, nBPP)
+                retcode = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage2, nWidth2, nHeight2, nLeft2, nTop2, nMaxWidth2, nMaxHeight2, nBPP)
                 If retcode = 0 Then
-                    retcode = ZalleFenAPI.ampGetImageResolution(m_pWorkImage2, nImageResolutionX, nImageResolutionY)
+                    retcode = ZalleFenAPI.ampGetImageResolution(pWorkImage2, nImageResolutionX, nImageResolutionY)
                 End If
-                ' Failures before m_pWorkImage3 is created leave it zero, so there is nothing
+                ' Failures before pWorkImage3 is created leave it zero, so there is nothing
                 ' to free on this jump.
-                If retcode <> 0 Then GoTo ReadAgain
+                If retcode <> 0 Then GoTo ExitTag
                 If nBPP = 1 Then
-                    retcode = ZalleFenAPI.ampCreateWorkImage(m_pWorkImage3, 0, 0)
+                    retcode = ZalleFenAPI.ampCreateWorkImage(pWorkImage3, 0, 0)
                 ElseIf nBPP <= 8 Then
-                    retcode = ZalleFenAPI.ampCreateGrayWorkImage(m_pWorkImage3, 0, 0)
+                    retcode = ZalleFenAPI.ampCreateGrayWorkImage(pWorkImage3, 0, 0)
                 Else
-                    retcode = ZalleFenAPI.ampCreateColorWorkImage(m_pWorkImage3, 0, 0, 0)
+                    retcode = ZalleFenAPI.ampCreateColorWorkImage(pWorkImage3, 0, 0, 0)
                 End If
-                If retcode <> 0 Then GoTo ReadAgain
+                If retcode <> 0 Then GoTo ExitTag
                 Dim pWorkImage As IntPtr = IntPtr.Zero
                 ' Prescaling applies only below 151 dpi horizontally. Bilevel images are
                 ' scaled to twice the width and height, for example 800x400 to 1600x800.
@@ -331,55 +331,55 @@ Partial Public Class WelteLio
                         End If
                         If retcode = 0 Then
                             If nBPP = 1 Then
-                                retcode = ZalleFenAPI.ampScaleImage(m_pWorkImage2, pWorkImage, 0, nWidth2, (2 * nWidth2), nHeight2, (2 * nHeight2))
+                                retcode = ZalleFenAPI.ampScaleImage(pWorkImage2, pWorkImage, 0, nWidth2, (2 * nWidth2), nHeight2, (2 * nHeight2))
                             Else
-                                retcode = ZalleFenAPI.ampGrayInterpolate(m_pWorkImage2, pWorkImage)
+                                retcode = ZalleFenAPI.ampGrayInterpolate(pWorkImage2, pWorkImage)
                             End If
                         End If
                         If retcode <> 0 Then
                             ZalleFenAPI.ampFreeImage(pWorkImage)
-                            ZalleFenAPI.ampFreeImage(m_pWorkImage3)
-                            m_pWorkImage3 = IntPtr.Zero
-                            GoTo ReadAgain
+                            ZalleFenAPI.ampFreeImage(pWorkImage3)
+                            pWorkImage3 = IntPtr.Zero
+                            GoTo ExitTag
                         End If
 
                         nSetupMICRPrep(ampPrep)
-                        retcode = ZalleFenAPI.ampPrepMicr(pWorkImage, m_pWorkImage3, ampPrep)
+                        retcode = ZalleFenAPI.ampPrepMicr(pWorkImage, pWorkImage3, ampPrep)
                         ' The intermediate scaled image is freed straight after preparation,
                         ' whatever the preparation returned.
                         ZalleFenAPI.ampFreeImage(pWorkImage)
                     Else
                         If nBPP = 1 Then
-                            retcode = ZalleFenAPI.ampScaleImage(m_pWorkImage2, m_pWorkImage3, 0, nWidth2, (2 * nWidth2), nHeight2, (2 * nHeight2))
+                            retcode = ZalleFenAPI.ampScaleImage(pWorkImage2, pWorkImage3, 0, nWidth2, (2 * nWidth2), nHeight2, (2 * nHeight2))
                         Else
-                            retcode = ZalleFenAPI.ampGrayInterpolate(m_pWorkImage2, m_pWorkImage3)
+                            retcode = ZalleFenAPI.ampGrayInterpolate(pWorkImage2, pWorkImage3)
                         End If
                     End If
                 ElseIf m_micr_nMICRImagePrep <> 0 Then
                     nSetupMICRPrep(ampPrep)
-                    retcode = ZalleFenAPI.ampPrepMicr(m_pWorkImage2, m_pWorkImage3, ampPrep)
+                    retcode = ZalleFenAPI.ampPrepMicr(pWorkImage2, pWorkImage3, ampPrep)
                 Else
-                    retcode = ZalleFenAPI.ampCopyImage(m_pWorkImage2, m_pWorkImage3)
+                    retcode = ZalleFenAPI.ampCopyImage(pWorkImage2, pWorkImage3)
                 End If
 
-                ' Each failure frees m_pWorkImage3 and resets it to zero, so the image-update
+                ' Each failure frees pWorkImage3 and resets it to zero, so the image-update
                 ' block at the end skips it.
                 If retcode <> 0 Then
-                    ZalleFenAPI.ampFreeImage(m_pWorkImage3)
-                    m_pWorkImage3 = IntPtr.Zero
-                    GoTo ReadAgain
+                    ZalleFenAPI.ampFreeImage(pWorkImage3)
+                    pWorkImage3 = IntPtr.Zero
+                    GoTo ExitTag
                 End If
                 If m_micr_nMICRFilterEnable <> 0 Then
-                    retcode = nDespeckleImage(m_pWorkImage3, m_micr_nMICRFilterType, m_micr_nMICRFilterThresh)
+                    retcode = nDespeckleImage(pWorkImage3, m_micr_nMICRFilterType, m_micr_nMICRFilterThresh)
                     If retcode <> 0 Then
-                        ZalleFenAPI.ampFreeImage(m_pWorkImage3)
-                        m_pWorkImage3 = IntPtr.Zero
-                        GoTo ReadAgain
+                        ZalleFenAPI.ampFreeImage(pWorkImage3)
+                        pWorkImage3 = IntPtr.Zero
+                        GoTo ExitTag
                     End If
                 End If
 
                 nSetupMICRParam(ampMICRInfo2)
-                retcode = ZalleFenAPI.ampReadMicrPage(m_pWorkImage3, ampMICRInfo2, nLeft, nTop, nWidth, nHeight)
+                retcode = ZalleFenAPI.ampReadMicrPage(pWorkImage3, ampMICRInfo2, nLeft, nTop, nWidth, nHeight)
                 ' Capture the returned coordinates irrespective of the rerult( in case of GetMicr this will typically
                 ' overwrite the previously learnt coordinates). The learnt coordinates will be used in doing GetMicr
                 m_micr_nRegionLeft = nLeft
@@ -398,54 +398,54 @@ Partial Public Class WelteLio
                     ampMICRInfo2.resultchar(nPendingChars) = 0
 
                     nCharacterCount = 0
-                    nMatchCount = 0
+                    nRejectCount = 0
                     For nIndex = 0 To Math.Min(ampMICRInfo2.lastchar, ampMICRInfo2.resultchar.Length) - 1
                         bytevar = ampMICRInfo2.resultchar(nIndex)
                         If bytevar = 42 Then
-                            nMatchCount = nMatchCount + 1
+                            nRejectCount = nRejectCount + 1
                         ElseIf bytevar <> 32 Then
                             nCharacterCount = nCharacterCount + 1
                         End If
                     Next nIndex
                     ' Score is the count of other characters minus the count of asterisks. For
                     ' example, 17 other characters, 3 asterisks and 5 spaces give 17 - 3 = 14.
-                    nMaxCharacterCount = nCharacterCount - nMatchCount
+                    nPreparedScore = nCharacterCount - nRejectCount
 
                     ' Ties go to the second reading, because only a strictly higher first
-                    ' score keeps ampMICRInfo1. nNewBit records that the prepared image
+                    ' score keeps ampMICRInfo1. nImagePassed records that the prepared image
                     ' produced the kept reading, and only then can the page image be replaced
                     ' below.
-                    If nGoodScore > nMaxCharacterCount Then
+                    If nGoodScore > nPreparedScore Then
                         m_ampMICRInfo = ampMICRInfo1
-                        nNewBit = 0
+                        nImagePassed = 0
                         m_micr_nDoneCombo = 1
                     Else
                         m_ampMICRInfo = ampMICRInfo2
-                        nNewBit = 1
+                        nImagePassed = 1
                     End If
                 ElseIf retcode = 67 Then
-                    ZalleFenAPI.ampFreeImage(m_pWorkImage3)
-                    m_pWorkImage3 = IntPtr.Zero
-                    GoTo ReadAgain
+                    ZalleFenAPI.ampFreeImage(pWorkImage3)
+                    pWorkImage3 = IntPtr.Zero
+                    GoTo ExitTag
                 Else
-                    ZalleFenAPI.ampFreeImage(m_pWorkImage3)
-                    m_pWorkImage3 = IntPtr.Zero
-                    GoTo ReadAgain
+                    ZalleFenAPI.ampFreeImage(pWorkImage3)
+                    pWorkImage3 = IntPtr.Zero
+                    GoTo ExitTag
                 End If
             End If
 
-            ' m_pWorkImage3 is still set here only when the second read succeeded.
-            If (m_pWorkImage3 <> IntPtr.Zero) Then
-                If m_micr_nDoImageUpdate > 0 And nNewBit > 0 Then
+            ' pWorkImage3 is still set here only when the second read succeeded.
+            If (pWorkImage3 <> IntPtr.Zero) Then
+                If m_micr_nDoImageUpdate > 0 And nImagePassed > 0 Then
                     'replace the original with mircrepair
-                    retcode = ZalleFenAPI.ampGetGrayImageMetrics(m_pWorkImage3, nWidth2, nHeight2, nResolutionX, nResolutionY, nMetricBits, nMetricColor, nPages)
+                    retcode = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage3, nWidth2, nHeight2, nLeft2, nTop2, nMaxWidth2, nMaxHeight2, nBPP2)
                     ' The original page image is freed only if the metrics call succeeds. If
                     ' the free fails, no new image is created.
                     If retcode = 0 Then retcode = ZalleFenAPI.ampFreeImage(m_pWorkImage)
 
                     If (retcode = 0) Then
 
-                        If nPages < 8 Then
+                        If nBPP2 < 8 Then
                             retcode = ZalleFenAPI.ampCreateWorkImage(m_pWorkImage, 0, 0)
                         Else
                             retcode = ZalleFenAPI.ampCreateGrayWorkImage(m_pWorkImage, 0, 0)
@@ -453,17 +453,17 @@ Partial Public Class WelteLio
                     End If
 
                     If (retcode = 0) Then
-                        retcode = ZalleFenAPI.ampCopyImage(m_pWorkImage3, m_pWorkImage)
+                        retcode = ZalleFenAPI.ampCopyImage(pWorkImage3, m_pWorkImage)
                     End If
-                    nNewBit = 0
+                    nImagePassed = 0
                     m_micr_nDoneUpdate = 1
                 End If
-                ZalleFenAPI.ampFreeImage(m_pWorkImage3)
-                m_pWorkImage3 = IntPtr.Zero
+                ZalleFenAPI.ampFreeImage(pWorkImage3)
+                pWorkImage3 = IntPtr.Zero
 
             End If
 
-ReadAgain:
+ExitTag:
         End If
 
         ' The return value is the last native call made. After an image update that is the

@@ -54,7 +54,7 @@ Partial Public Class WelteLio
         'Declare required data types
         Dim nUprightCharCount As Int32
         Dim nUprightWhiteCount As Int32
-        Dim Asterisk As Byte
+        Dim byChar As Byte
         Dim ampMICRInfoUpright As New ZalleFenAPI.ampMICRINFO
         Dim ampMICRInfoUpsideDown As New ZalleFenAPI.ampMICRINFO
         Dim nMICRCount As Int32
@@ -82,12 +82,12 @@ Partial Public Class WelteLio
         Dim nPageHeight As Int32
 
         'Declare image metric required data types
-        Dim nScale As Int32
+        Dim nMaxHeight As Int32
         Dim nBitsPerPixel As Int32
-        Dim nDataOffset As Int32
-        Dim nDirection As Int32
+        Dim nTop As Int32
+        Dim nMaxWidth As Int32
 
-        Dim nTopCrop As Int32
+        Dim nLeft As Int32
         Dim nWidth As Int32
         Dim nHeight As Int32
 
@@ -272,7 +272,7 @@ Partial Public Class WelteLio
 
                     'Update the image
                     If (nFrontMissingFlag = 0) AndAlso (m_micr_nDoImageUpdate > 0) Then
-                        nRetVal = ZalleFenAPI.ampGetGrayImageMetrics(pScratchImage, nWidth, nHeight, nTopCrop, nDataOffset, nDirection, nScale, nBitsPerPixel)
+                        nRetVal = ZalleFenAPI.ampGetGrayImageMetrics(pScratchImage, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, nBitsPerPixel)
 
                         ' Metrics are read from the scratch image first, so a failure there leaves
                         ' the existing work image untouched.
@@ -351,12 +351,12 @@ Partial Public Class WelteLio
                         If i < 0 Or i >= ampMICRInfoUpright.resultchar.Length Then i = ampMICRInfoUpright.resultchar.Length - 1
                         ampMICRInfoUpright.resultchar(i) = 0
                         For nComboIncrement = 0 To Math.Min(ampMICRInfoUpright.lastchar, ampMICRInfoUpright.resultchar.Length) - 1
-                            Asterisk = ampMICRInfoUpright.resultchar(nComboIncrement)
+                            byChar = ampMICRInfoUpright.resultchar(nComboIncrement)
                             ' 42 is ASCII '*' and 32 is a space. Asterisks are counted separately,
                             ' and spaces are not counted at all.
-                            If Asterisk = 42 Then
+                            If byChar = 42 Then
                                 nTotalUprightWhiteCount += 1
-                            ElseIf Asterisk <> 32 Then
+                            ElseIf byChar <> 32 Then
                                 nTotalUprightCharCount += 1
                             End If
                         Next
@@ -383,7 +383,7 @@ Partial Public Class WelteLio
                     If nDoComboInSoftware <> 0 Then
 
                         'Gather working image information for the next action
-                        nRetVal = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage, nWidth, nHeight, nTopCrop, nDataOffset, nDirection, nScale, nBitsPerPixel)
+                        nRetVal = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, nBitsPerPixel)
                         If nRetVal = 0 Then
                             nRetVal = ZalleFenAPI.ampGetImageResolution(pWorkImage, nX, nY)
                         End If
@@ -585,10 +585,10 @@ Partial Public Class WelteLio
                             nUprightCharCount = 0
                             nUprightWhiteCount = 0
                             For nComboIncrement = 0 To Math.Min(ampMICRInfoUpsideDown.lastchar, ampMICRInfoUpsideDown.resultchar.Length) - 1
-                                Asterisk = ampMICRInfoUpsideDown.resultchar(nComboIncrement)
-                                If Asterisk = 42 Then
+                                byChar = ampMICRInfoUpsideDown.resultchar(nComboIncrement)
+                                If byChar = 42 Then
                                     nUprightWhiteCount += 1
-                                ElseIf Asterisk <> 32 Then
+                                ElseIf byChar <> 32 Then
                                     nUprightCharCount += 1
                                 End If
                             Next
@@ -632,7 +632,7 @@ Partial Public Class WelteLio
                         'Are we changing the image?
                         If (m_micr_nDoImageUpdate > 0) And _
                         (nImagePassed > 0) Then
-                            nRetVal = ZalleFenAPI.ampGetGrayImageMetrics(pScratchImage, nWidth, nHeight, nTopCrop, nDataOffset, nDirection, nScale, nBitsPerPixel)
+                            nRetVal = ZalleFenAPI.ampGetGrayImageMetrics(pScratchImage, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, nBitsPerPixel)
                             If nRetVal = 0 Then nRetVal = ZalleFenAPI.ampFreeImage(m_pWorkImage)
                             If nRetVal = 0 Then
                                 If nBitsPerPixel < 8 Then

@@ -48,7 +48,7 @@ Partial Public Class WelteLio
 
         Dim ampMicrInfoWork As ZalleFenAPI.ampMICRINFO
         Dim ampMicrInfo2 As ZalleFenAPI.ampMICRINFO
-        Dim pWorkImage180 As IntPtr
+        Dim pWorkImage As IntPtr
         Dim pWorkImageScale As IntPtr
         Dim pInputImage As IntPtr
         Dim nPrescaleDone As Integer
@@ -172,7 +172,7 @@ Partial Public Class WelteLio
         End If
 
 
-        pWorkImage180 = IntPtr.Zero
+        pWorkImage = IntPtr.Zero
         ampMicrInfoWork = New ZalleFenAPI.ampMICRINFO
         ampMicrInfo2 = New ZalleFenAPI.ampMICRINFO
         ampMicrInfoWork.Initialize()
@@ -208,11 +208,11 @@ Partial Public Class WelteLio
 
         '// Now lets create the work image
         If (nPixelBitDepth = 1) Then
-            nError = ZalleFenAPI.ampCreateWorkImage(pWorkImage180, 0, 0)
+            nError = ZalleFenAPI.ampCreateWorkImage(pWorkImage, 0, 0)
         ElseIf (nPixelBitDepth <= 8) Then
-            nError = ZalleFenAPI.ampCreateGrayWorkImage(pWorkImage180, 0, 0)
+            nError = ZalleFenAPI.ampCreateGrayWorkImage(pWorkImage, 0, 0)
         Else
-            nError = ZalleFenAPI.ampCreateColorWorkImage(pWorkImage180, 0, 0, 0)
+            nError = ZalleFenAPI.ampCreateColorWorkImage(pWorkImage, 0, 0, 0)
         End If
 
         If (nError = 0) Then
@@ -226,7 +226,7 @@ Partial Public Class WelteLio
                 nPrescaleDone = 1
 
                 ' With prep enabled, the image is first scaled into a temporary image, then
-                ' prepped from that into pWorkImage180.
+                ' prepped from that into pWorkImage.
                 If (m_micr_nMICRImagePrep <> 0) Then
                     If (nPixelBitDepth = 1) Then
                         nError = ZalleFenAPI.ampCreateWorkImage(pWorkImageScale, 0, 0)
@@ -247,52 +247,52 @@ Partial Public Class WelteLio
 
                     If (nError <> 0) Then
                         ZalleFenAPI.ampFreeImage(pWorkImageScale)
-                        ZalleFenAPI.ampFreeImage(pWorkImage180)
+                        ZalleFenAPI.ampFreeImage(pWorkImage)
                         GoTo ENDREADMICRREMITEX
                     End If
 
                     nSetupMICRPrep(ampWorkPrepInfo)
 
-                    nError = ZalleFenAPI.ampPrepMicr(pWorkImageScale, pWorkImage180, ampWorkPrepInfo)
+                    nError = ZalleFenAPI.ampPrepMicr(pWorkImageScale, pWorkImage, ampWorkPrepInfo)
 
                     ' The scaled temporary is freed whatever the prep returned. The prep error is
                     ' checked once both paths rejoin.
                     ZalleFenAPI.ampFreeImage(pWorkImageScale)
 
                 ElseIf (nPixelBitDepth = 1) Then
-                    nError = ZalleFenAPI.ampScaleImage(pInputImage, pWorkImage180, 0, nWidth, 2 * nWidth, nHeight, 2 * nHeight)
+                    nError = ZalleFenAPI.ampScaleImage(pInputImage, pWorkImage, 0, nWidth, 2 * nWidth, nHeight, 2 * nHeight)
                 Else
-                    nError = ZalleFenAPI.ampGrayInterpolate(pInputImage, pWorkImage180)
+                    nError = ZalleFenAPI.ampGrayInterpolate(pInputImage, pWorkImage)
                 End If
 
             ElseIf (m_micr_nMICRImagePrep <> 0) Then
 
                 nSetupMICRPrep(ampWorkPrepInfo)
 
-                nError = ZalleFenAPI.ampPrepMicr(pInputImage, pWorkImage180, ampWorkPrepInfo)
+                nError = ZalleFenAPI.ampPrepMicr(pInputImage, pWorkImage, ampWorkPrepInfo)
 
                 ' Prep alters the pixels even without scaling, so the update below is allowed.
                 nPrescaleDone = 1
             Else
                 ' With no prescale, prep or filter, the read runs on a plain copy, so the caller's
                 ' image is never passed to the reader.
-                nError = ZalleFenAPI.ampCopyImage(pInputImage, pWorkImage180)
+                nError = ZalleFenAPI.ampCopyImage(pInputImage, pWorkImage)
             End If
 
             If (nError <> 0) Then
-                ZalleFenAPI.ampFreeImage(pWorkImage180)
-                pWorkImage180 = IntPtr.Zero
+                ZalleFenAPI.ampFreeImage(pWorkImage)
+                pWorkImage = IntPtr.Zero
                 GoTo ENDREADMICRREMITEX
             End If
 
             If (m_micr_nMICRFilterEnable <> 0) Then
                 ' Despeckling also changes the pixels, so it too allows the update below.
                 nPrescaleDone = 1
-                nError = nDespeckleImage(pWorkImage180, m_micr_nMICRFilterType, m_micr_nMICRFilterThresh)
+                nError = nDespeckleImage(pWorkImage, m_micr_nMICRFilterType, m_micr_nMICRFilterThresh)
 
                 If (nError <> 0) Then
-                    ZalleFenAPI.ampFreeImage(pWorkImage180)
-                    pWorkImage180 = IntPtr.Zero
+                    ZalleFenAPI.ampFreeImage(pWorkImage)
+                    pWorkImage = IntPtr.Zero
                     GoTo ENDREADMICRREMITEX
                 End If
             End If
@@ -300,14 +300,14 @@ Partial Public Class WelteLio
 
             nSetupMICRParam(ampMicrInfoWork)
 
-            ZalleFenAPI.ampForceToChangePoint(pWorkImage180)
+            ZalleFenAPI.ampForceToChangePoint(pWorkImage)
 
             ' The remit region comes back as left, top, width and height. The MICR, amount, date
             ' and cheque number regions come back inside amp_carinfodat.
-            nError = ZalleFenAPI.ampReadMicrRemitEx(pWorkImage180, ampMicrInfoWork, amp_carinfodat, nRetry, nRemitRegionLeft, nRemitRegionTop, nRemitRegionWidth, nRemitRegionHeight)
+            nError = ZalleFenAPI.ampReadMicrRemitEx(pWorkImage, ampMicrInfoWork, amp_carinfodat, nRetry, nRemitRegionLeft, nRemitRegionTop, nRemitRegionWidth, nRemitRegionHeight)
 
             '// Now populate all of the vars
-            ZalleFenAPI.ampForceToChangePoint(pWorkImage180)
+            ZalleFenAPI.ampForceToChangePoint(pWorkImage)
 
             If (nError = 0) Then
 
@@ -353,27 +353,27 @@ Partial Public Class WelteLio
                 m_ampMICRInfo = ampMicrInfoWork
             ElseIf (nError = 67) Then
 
-                ZalleFenAPI.ampFreeImage(pWorkImage180)
-                pWorkImage180 = IntPtr.Zero
+                ZalleFenAPI.ampFreeImage(pWorkImage)
+                pWorkImage = IntPtr.Zero
                 GoTo ENDREADMICRREMITEX
 
             Else
 
-                ZalleFenAPI.ampFreeImage(pWorkImage180)
-                pWorkImage180 = IntPtr.Zero
+                ZalleFenAPI.ampFreeImage(pWorkImage)
+                pWorkImage = IntPtr.Zero
                 GoTo ENDREADMICRREMITEX
 
             End If
 
             ' From here on m_pWorkImage is only touched after a successful read.
-            If (pWorkImage180 <> IntPtr.Zero) Then
+            If (pWorkImage <> IntPtr.Zero) Then
 
                 ' Replaces the caller's work image with the processed one, so later calls see the
                 ' scaled or prepped pixels. It needs the update option and pixels that have
                 ' actually changed.
                 If ((m_micr_nDoImageUpdate > 0) And (nPrescaleDone > 0)) Then ' Update the image
 
-                    nError = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage180, nWidth, nHeight, nLeftOffset, nTopOffset, nMaxWidth, nMaxHeight, nPixelBitDepth)
+                    nError = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage, nWidth, nHeight, nLeftOffset, nTopOffset, nMaxWidth, nMaxHeight, nPixelBitDepth)
 
                     If (nError = 0) Then
                         nError = ZalleFenAPI.ampFreeImage(m_pWorkImage)
@@ -392,7 +392,7 @@ Partial Public Class WelteLio
                     End If
 
                     If (nError = 0) Then
-                        nError = ZalleFenAPI.ampCopyImage(pWorkImage180, m_pWorkImage)
+                        nError = ZalleFenAPI.ampCopyImage(pWorkImage, m_pWorkImage)
                     End If
                     nPrescaleDone = 0
 
@@ -408,8 +408,8 @@ Partial Public Class WelteLio
                 End If
 
                 ' m_pWorkImage holds its own copy, so the temporary is always freed here.
-                ZalleFenAPI.ampFreeImage(pWorkImage180)
-                pWorkImage180 = IntPtr.Zero
+                ZalleFenAPI.ampFreeImage(pWorkImage)
+                pWorkImage = IntPtr.Zero
 
             End If
 
@@ -499,7 +499,7 @@ ENDREADMICRREMITEX:
 
         Dim pOutputFrontImage As IntPtr = IntPtr.Zero
         Dim pOutputBackImage As IntPtr = IntPtr.Zero
-        Dim nMicrOutOK As String = ""
+        Dim szResults As String = ""
 
         Dim ampMicrInfoWork As ZalleFenAPI.ampMICRINFO
 
@@ -662,7 +662,7 @@ ENDREADMICRREMITEX:
 
         End If
 
-        nError = ZalleFenAPI.ampReadCameraEx(pInputFrontImage, pInputBackImage, options, nMicrOutOK, pOutputFrontImage, pOutputBackImage, m_CameraResult2, ampMicrInfoWork, IntPtr.Zero, IntPtr.Zero)
+        nError = ZalleFenAPI.ampReadCameraEx(pInputFrontImage, pInputBackImage, options, szResults, pOutputFrontImage, pOutputBackImage, m_CameraResult2, ampMicrInfoWork, IntPtr.Zero, IntPtr.Zero)
 
         If (nError = 0) Then
 
@@ -702,7 +702,7 @@ ENDREADCAMERA:
 
             DbgPrint("Post ReadCamera Parameters" + vbCrLf)
             DbgPrint("      Status = " + nError.ToString + vbCrLf)
-            DbgPrint("      MICR Results = " + nMicrOutOK + vbCrLf)
+            DbgPrint("      MICR Results = " + szResults + vbCrLf)
             DbgPrint("      DoneRepair = " + m_ampMICRInfo.DoneRepair.ToString + vbCrLf)
             DbgPrint("      Done180 = " + m_ampMICRInfo.Done180.ToString + vbCrLf)
             DbgPrint("      DoneCombo = " + m_micr_nDoneCombo.ToString + vbCrLf)

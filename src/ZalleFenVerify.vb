@@ -1262,7 +1262,7 @@ Public Class ZalleFenVerify
         Dim szMsg As String = ""
         Dim szInputFilename As String = ""
         Dim szTemp As String = ""
-        Dim szARetken As String = ""
+        Dim szToken As String = ""
         ' Times
         Dim dwEndTime As Long
         Dim dwCurrentTime As Long
@@ -1294,7 +1294,7 @@ Public Class ZalleFenVerify
         If (m_nMICRSubDir <> 0) Then
             szTemp = szInputFilename
         Else
-            szTemp = szARetken
+            szTemp = szToken
         End If
 
         Dim words() As String = szInputFilename.Split("/"c)
@@ -1462,11 +1462,11 @@ Public Class ZalleFenVerify
         dblElapsedTime = dwEndTime
         dblElapsedTime /= 100
         If (nError <> 0) Then
-            szMsg = szARetken & ", Status:" & nError & ", Time:" & dblElapsedTime.ToString("000.##") & CRLF
+            szMsg = szToken & ", Status:" & nError & ", Time:" & dblElapsedTime.ToString("000.##") & CRLF
         Else
 
             ' strCMP gets a one-line summary:
-            szMsg = szARetken & ", Min Conf. " & nMinConf & ", CRAA: " & pmtCtrl.nOpFieldCheckMC & ", " & pmtCtrl.nOpFieldRouteMC & ", " & pmtCtrl.nOpFieldAccountMC & ", " & pmtCtrl.nOpFieldAmountMC & ", EL: " & nEngineLevel & ", Time: " & dblElapsedTime.ToString("000.##") & CRLF
+            szMsg = szToken & ", Min Conf. " & nMinConf & ", CRAA: " & pmtCtrl.nOpFieldCheckMC & ", " & pmtCtrl.nOpFieldRouteMC & ", " & pmtCtrl.nOpFieldAccountMC & ", " & pmtCtrl.nOpFieldAmountMC & ", EL: " & nEngineLevel & ", Time: " & dblElapsedTime.ToString("000.##") & CRLF
 
         End If
         '
@@ -1592,15 +1592,15 @@ Public Class ZalleFenVerify
     '///  \return   Integer
     '/****************************************************************/
     Protected Function nTPBottomCrop(ByRef pWSrc As IntPtr) As Integer
-        Dim nLength As Integer
-        Dim nWidth As Integer
         Dim nHeight As Integer
-        Dim nXres As Integer
-        Dim nYres As Integer
-        Dim nDepth As Integer
+        Dim nLeft As Integer
+        Dim nWidth As Integer
+        Dim nMaxWidth As Integer
+        Dim nTop As Integer
+        Dim nMaxHeight As Integer
         Dim nError As Integer
-        Dim nResWidth As Integer
-        Dim nResHeight As Integer
+        Dim nXRes As Integer
+        Dim nYRes As Integer
         Dim nCropDist As Integer
         Dim dCropDistance As Double
         '
@@ -1612,7 +1612,7 @@ Public Class ZalleFenVerify
         End If
         '
 
-        nError = ampGetImageMetrics(pWSrc, nHeight, nLength, nWidth, nYres, nXres, nDepth)
+        nError = ampGetImageMetrics(pWSrc, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight)
 
         ' The metrics read here only make the function fail early. They are read again below
         ' before the length is used.
@@ -1624,7 +1624,7 @@ Public Class ZalleFenVerify
         ' Figure the crop distance from
         ' the input parameters
         '
-        nError = ampGetImageResolution(pWSrc, nResWidth, nResHeight)
+        nError = ampGetImageResolution(pWSrc, nXRes, nYRes)
 
 
         If (nError <> 0) Then
@@ -1634,9 +1634,9 @@ Public Class ZalleFenVerify
 
         ' m_dblCropDistance is multiplied by the vertical resolution to give rows. With no
         ' resolution reported, 200 dpi is assumed, so 0.25 gives 50 rows.
-        If (nResHeight <> 0) Then
+        If (nYRes <> 0) Then
 
-            dCropDistance = nResHeight
+            dCropDistance = nYRes
             dCropDistance *= m_dblCropDistance
         Else
             '
@@ -1650,7 +1650,7 @@ Public Class ZalleFenVerify
         '
         ' Load image metrics
         '
-        nError = ampGetImageMetrics(pWSrc, nHeight, nLength, nWidth, nYres, nXres, nDepth)
+        nError = ampGetImageMetrics(pWSrc, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight)
 
         If (nError <> 0) Then
             m_lCropDist = 0
@@ -1660,12 +1660,12 @@ Public Class ZalleFenVerify
         ' cropped and m_lCropDist stays 0, so the uncrop does nothing. For a 600-row image at 200
         ' dpi, a crop distance of 0.5 removes 100 rows. A distance of 1.5 (300 rows) is refused,
         ' since 300 is not below 300.
-        If (nCropDist < CInt(nLength / 2)) Then
+        If (nCropDist < CInt(nHeight / 2)) Then
             '
             ' Adjust image metrics to crop
             '
-            nError = ampSetImageMetrics(pWSrc, nHeight, (nLength - nCropDist), nWidth, nYres)
-            ' Only the length is changed; height, width and y resolution are written back as read.
+            nError = ampSetImageMetrics(pWSrc, nWidth, (nHeight - nCropDist), nLeft, nTop)
+            ' Only the height is changed; width, left and top are written back as read.
             ' m_lCropDist records the rows removed so nTPBottomUnCrop can add exactly that back.
             ' It is shared member state, so each crop must be undone before the next one, as both
             ' vote sequences do.
@@ -1692,12 +1692,12 @@ Public Class ZalleFenVerify
     '///  @return   Integer
     '/****************************************************************/
     Protected Function nTPBottomUnCrop(ByRef pWSrc As IntPtr) As Integer
-        Dim nLength As Integer
-        Dim nWidth As Integer
         Dim nHeight As Integer
-        Dim nXres As Integer
-        Dim nYres As Integer
-        Dim nDepth As Integer
+        Dim nLeft As Integer
+        Dim nWidth As Integer
+        Dim nMaxWidth As Integer
+        Dim nTop As Integer
+        Dim nMaxHeight As Integer
         Dim nError As Integer
         '
         If (m_lCropDist = 0) Then
@@ -1706,7 +1706,7 @@ Public Class ZalleFenVerify
         '
         ' Load image metrics
         '
-        nError = ampGetImageMetrics(pWSrc, nHeight, nLength, nWidth, nYres, nXres, nDepth)
+        nError = ampGetImageMetrics(pWSrc, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight)
 
         If (nError <> 0) Then
             m_lCropDist = 0
@@ -1714,7 +1714,7 @@ Public Class ZalleFenVerify
         End If
         ' Adjust image metrics to uncrop
         '
-        nError = ampSetImageMetrics(pWSrc, nHeight, (nLength + m_lCropDist), nWidth, nYres)
+        nError = ampSetImageMetrics(pWSrc, nWidth, (nHeight + m_lCropDist), nLeft, nTop)
         ' The length was restored just above by the rows nTPBottomCrop recorded, and clearing
         ' makes a second uncrop return at once. A metrics failure clears m_lCropDist without
         ' restoring the length.
@@ -1766,18 +1766,18 @@ Public Class ZalleFenVerify
     '/****************************************************************/
     Protected Function nTPDespeckleImage(ByRef pWSrc As IntPtr, ByVal nType As Integer, ByVal nThreshold As Integer) As Integer
 
+        Dim nTop As Integer
+        Dim nLeft As Integer
+        Dim nHeight As Integer
         Dim nWidth As Integer
-        Dim nLength As Integer
-        Dim nXRes As Integer
-        Dim nYRes As Integer
-        Dim nDepth As Integer
+        Dim nMaxHeight As Integer
         Dim nError As Integer = 0
         Dim pWDest As IntPtr
-        Dim nCount As Integer
+        Dim nMaxWidth As Integer
         Dim szType As String
         Dim nTemp As Integer
         Dim nTemp2 As Integer
-        Dim nCompr As Integer
+        Dim nDepth As Integer
         '
         '  Filter it
         '
@@ -1798,14 +1798,14 @@ Public Class ZalleFenVerify
             Return nError
         End If
 
-        nError = ampGetGrayImageMetrics(pWSrc, nYRes, nXRes, nLength, nWidth, nCount, nDepth, nCompr)
+        nError = ampGetGrayImageMetrics(pWSrc, nWidth, nHeight, nLeft, nTop, nMaxWidth, nMaxHeight, nDepth)
 
         If (nError <> 0) Then
 
             Return nError
         End If
 
-        If (nCompr > 1) Then
+        If (nDepth > 1) Then
             nError = 29
 
             Return (nError)
