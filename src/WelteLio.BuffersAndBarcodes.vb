@@ -118,12 +118,12 @@ Partial Public Class WelteLio
         End If
 
         'Check for an image loaded first
-        If (m_pWorkImage = CType(0, IntPtr)) Then
+        If (m_pWorkImage = IntPtr.Zero) Then
             Throw New Exception("ampImage: CopyImageToBuffer - no image loaded.")
         End If
 
         'Deallocate the existing image buffer if it already exists
-        If Not m_pImageArray(nBufferIndex) = CType(0, IntPtr) Then
+        If Not m_pImageArray(nBufferIndex) = IntPtr.Zero Then
             'It exists (is not empty) so ... delete it first!
             nResult = ZalleFenAPI.ampFreeImage(m_pImageArray(nBufferIndex))
             ' The slot is cleared even when the free fails, so a later call never frees the same
@@ -178,12 +178,12 @@ Exit_Function:
         End If
 
         'Check to see if there is  work image to be replaced
-        If (m_pWorkImage = CType(0, IntPtr)) Then
+        If (m_pWorkImage = IntPtr.Zero) Then
             Throw New Exception("ampImage: PasteImageFromBuffer - no image loaded.")
         End If
 
         'Check to see if the buffer image exists
-        If (m_pImageArray(nBufferIndex) = CType(0, IntPtr)) Then
+        If (m_pImageArray(nBufferIndex) = IntPtr.Zero) Then
             Throw New Exception("ampImage: PasteImageFromBuffer - no image loaded.")
         End If
 
@@ -249,13 +249,13 @@ Exit_Function:
         End If
 
         'Check to make sure we have a valid work image
-        If (m_pWorkImage = CType(0, IntPtr)) Then
+        If (m_pWorkImage = IntPtr.Zero) Then
             Throw New Exception("ampImage: ScaleImageToBuffer - no image loaded.")
         End If
 
         'Does the image buffer index exist?
         'If it exists already then release the existing buffer image
-        If Not m_pImageArray(nBufferIndex) = CType(0, IntPtr) Then
+        If Not m_pImageArray(nBufferIndex) = IntPtr.Zero Then
             nResult = ZalleFenAPI.ampFreeImage(m_pImageArray(nBufferIndex))
             ' The slot is cleared before the result is checked, so a failed free never leaves a
             ' handle that would be freed again.
@@ -320,13 +320,13 @@ Exit_Function:
         End If
 
         'Check to make sure we have a valid work image
-        If (m_pWorkImage = CType(0, IntPtr)) Then
+        If (m_pWorkImage = IntPtr.Zero) Then
             Throw New Exception("ampImage: ScaleWidthResolutionToBuffer - no image loaded.")
         End If
 
         'Does the image buffer index exist?
         'If it exists already then release the existing buffer image
-        If Not m_pImageArray(nBufferIndex) = CType(0, IntPtr) Then
+        If Not m_pImageArray(nBufferIndex) = IntPtr.Zero Then
             nResult = ZalleFenAPI.ampFreeImage(m_pImageArray(nBufferIndex))
             ' The slot is cleared before the result is checked, so a failed free never leaves a
             ' handle that would be freed again.
@@ -388,13 +388,13 @@ Exit_Function:
         End If
 
         'Check to make sure we have a valid work image
-        If (m_pWorkImage = CType(0, IntPtr)) Then
+        If (m_pWorkImage = IntPtr.Zero) Then
             Throw New Exception("ampImage: RotateImageToBuffer -no image loaded.")
         End If
 
         'Does the image buffer index exist?
         'If it exists already then release the existing buffer image
-        If Not m_pImageArray(nBufferIndex) = CType(0, IntPtr) Then
+        If Not m_pImageArray(nBufferIndex) = IntPtr.Zero Then
             nResult = ZalleFenAPI.ampFreeImage(m_pImageArray(nBufferIndex))
             ' The slot is cleared before the result is checked, so a failed free never leaves a
             ' handle that would be freed again.
@@ -500,35 +500,35 @@ Exit_Function:
         End If
 
         'If the output variable (handle) has already been allocated release the buffer and the handle
-        If (m_asciiTextAddress <> CType(0, IntPtr)) Then
+        If (m_asciiTextAddress <> IntPtr.Zero) Then
             If (m_nDebugTraceEnable) Then DbgPrint("ScanBarCodes: Releasing previously allocated m_asciiTextHandle" & vbNewLine)
             Marshal.FreeHGlobal(m_asciiTextAddress)
             ' The address is zeroed between free and allocate. If the allocation throws, the field
             ' never points at freed memory.
-            m_asciiTextAddress = CType(0, IntPtr)
+            m_asciiTextAddress = IntPtr.Zero
         End If
 
         'Now allocate the new object
         m_asciiTextAddress = Marshal.AllocHGlobal(barArgs.MaxAscii + 1)
-        If m_asciiTextAddress = CType(0, IntPtr) Then
+        If m_asciiTextAddress = IntPtr.Zero Then
             Throw New Exception("ampImage: ScanBarcodes - memory allocation failure.")
         End If
 
         If (m_nDebugTraceEnable) Then DbgPrint("ScanBarCodes: m_asciiText is allocated = 0x" & m_asciiTextAddress.ToString("X8") & vbNewLine)
 
         'If the barcode data (handle) has already been allocated release the buffer and the handle
-        If (m_barcodeOutputDataAddress <> CType(0, IntPtr)) Then
+        If (m_barcodeOutputDataAddress <> IntPtr.Zero) Then
             If (m_nDebugTraceEnable) Then DbgPrint("ScanBarCodes: Releasing previously allocated m_barcodeOutputData" & vbNewLine)
             Marshal.FreeHGlobal(m_barcodeOutputDataAddress)
             ' The address is zeroed between free and allocate. If the allocation throws, the field
             ' never points at freed memory.
-            m_barcodeOutputDataAddress = CType(0, IntPtr)
+            m_barcodeOutputDataAddress = IntPtr.Zero
         End If
 
 
         'Now allocate the new object
         m_barcodeOutputDataAddress = Marshal.AllocHGlobal(barArgs.MaxBars * Marshal.SizeOf(GetType(ZalleFenAPI.ampBarOut)))
-        If m_barcodeOutputDataAddress = CType(0, IntPtr) Then
+        If m_barcodeOutputDataAddress = IntPtr.Zero Then
             Throw New Exception("ampImage: ScanBarcodes - memory allocation failure.")
         End If
 

@@ -30,12 +30,12 @@ Partial Public Class WelteLio
         Dim hr As Integer
         Dim nResultsLen As Integer
 
-        Dim pInputImage As IntPtr = CType(0, IntPtr)
-        Dim pInputImageBack As IntPtr = CType(0, IntPtr)
-        Dim pOutputImage As IntPtr = CType(0, IntPtr)
-        Dim pOutputImageBack As IntPtr = CType(0, IntPtr)
-        Dim pOutputGrayImage As IntPtr = CType(0, IntPtr)
-        Dim pOutputGrayImageBack As IntPtr = CType(0, IntPtr)
+        Dim pInputImage As IntPtr = IntPtr.Zero
+        Dim pInputImageBack As IntPtr = IntPtr.Zero
+        Dim pOutputImage As IntPtr = IntPtr.Zero
+        Dim pOutputImageBack As IntPtr = IntPtr.Zero
+        Dim pOutputGrayImage As IntPtr = IntPtr.Zero
+        Dim pOutputGrayImageBack As IntPtr = IntPtr.Zero
 
         Dim Results As String = ""
 
@@ -77,7 +77,7 @@ Partial Public Class WelteLio
 
 
             ' Without a work image no buffer is touched and status 1 is returned.
-            If (Me.m_pWorkImage = CType(0, IntPtr)) Then
+            If (Me.m_pWorkImage = IntPtr.Zero) Then
                 hr = 1
             Else
                 hr = 0
@@ -106,7 +106,7 @@ Partial Public Class WelteLio
                 End If
 
                 If (nBackInput = -1) Then
-                    pInputImageBack = CType(0, IntPtr)
+                    pInputImageBack = IntPtr.Zero
                 ElseIf ((nBackInput >= 0) And (nBackInput <= 9)) Then
                     pInputImageBack = Me.m_pImageArray(nBackInput)
                 Else
@@ -118,27 +118,23 @@ Partial Public Class WelteLio
 
                 ' look for ampimage specified output buffers for front and back images
                 If (nFrontOutput = -1) Then
-                    pOutputImage = CType(0, IntPtr)
+                    pOutputImage = IntPtr.Zero
                 ElseIf ((nFrontOutput >= 0) And (nFrontOutput <= 9)) Then
                     pOutputImage = Me.m_pImageArray(nFrontOutput)
                     ' An output slot always receives a fresh image. Whatever it held before is
                     ' released first, so earlier contents of that slot are discarded on every
                     ' call.
-                    If (pOutputImage <> CType(0, IntPtr)) Then
+                    If (pOutputImage <> IntPtr.Zero) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputImage)
-                        Me.m_pImageArray(nFrontOutput) = CType(0, IntPtr)
+                        Me.m_pImageArray(nFrontOutput) = IntPtr.Zero
                         ' A nonzero status converts to True and jumps straight to ErrorExit,
                         ' skipping the native read. Slots already reallocated stay reallocated.
                         If (hr) Then GoTo ErrorExit
-                        Dim newWidth As Integer = 0
-                        Dim newLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, newWidth, newLen)
+                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nFrontOutput) = pOutputImage
-                    ElseIf (pOutputImage = CType(0, IntPtr)) Then
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, nWidth, nLen)
+                    ElseIf (pOutputImage = IntPtr.Zero) Then
+                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nFrontOutput) = pOutputImage
                     End If
@@ -150,22 +146,18 @@ Partial Public Class WelteLio
                 End If
 
                 If (nBackOutput = -1) Then
-                    pOutputImageBack = CType(0, IntPtr)
+                    pOutputImageBack = IntPtr.Zero
                 ElseIf ((nBackOutput >= 0) And (nBackOutput <= 9)) Then
                     pOutputImageBack = Me.m_pImageArray(nBackOutput)
-                    If (pOutputImageBack <> CType(0, IntPtr)) Then
+                    If (pOutputImageBack <> IntPtr.Zero) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputImageBack)
-                        Me.m_pImageArray(nBackOutput) = CType(0, IntPtr)
+                        Me.m_pImageArray(nBackOutput) = IntPtr.Zero
                         If (hr) Then GoTo ErrorExit
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, nWidth, nLen)
+                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nBackOutput) = pOutputImageBack
                     Else
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, nWidth, nLen)
+                        hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nBackOutput) = pOutputImageBack
                     End If
@@ -178,24 +170,20 @@ Partial Public Class WelteLio
 
                 ' look for ampimage specified output buffers for front and back gray images
                 If (nFrontGrayOutput = -1) Then
-                    pOutputGrayImage = CType(0, IntPtr)
+                    pOutputGrayImage = IntPtr.Zero
                 ElseIf ((nFrontGrayOutput >= 0) And (nFrontGrayOutput <= 9)) Then
                     ' Gray outputs are created with ampCreateGrayWorkImage, not
                     ' ampCreateWorkImage, and otherwise follow the same free-then-create rule.
                     pOutputGrayImage = Me.m_pImageArray(nFrontGrayOutput)
-                    If (pOutputGrayImage <> CType(0, IntPtr)) Then
+                    If (pOutputGrayImage <> IntPtr.Zero) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputGrayImage)
-                        Me.m_pImageArray(nFrontGrayOutput) = CType(0, IntPtr)
+                        Me.m_pImageArray(nFrontGrayOutput) = IntPtr.Zero
                         If (hr) Then GoTo ErrorExit
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImage, nWidth, nLen)
+                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImage, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nFrontGrayOutput) = pOutputGrayImage
-                    ElseIf (pOutputGrayImage = CType(0, IntPtr)) Then
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImage, nWidth, nLen)
+                    ElseIf (pOutputGrayImage = IntPtr.Zero) Then
+                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImage, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nFrontGrayOutput) = pOutputGrayImage
                     End If
@@ -207,22 +195,18 @@ Partial Public Class WelteLio
                 End If
 
                 If (nBackGrayOutput = -1) Then
-                    pOutputGrayImageBack = CType(0, IntPtr)
+                    pOutputGrayImageBack = IntPtr.Zero
                 ElseIf ((nBackGrayOutput >= 0) And (nBackGrayOutput <= 9)) Then
                     pOutputGrayImageBack = Me.m_pImageArray(nBackGrayOutput)
-                    If (pOutputGrayImageBack <> CType(0, IntPtr)) Then
+                    If (pOutputGrayImageBack <> IntPtr.Zero) Then
                         hr = ZalleFenAPI.ampFreeImage(pOutputGrayImageBack)
-                        Me.m_pImageArray(nBackGrayOutput) = CType(0, IntPtr)
+                        Me.m_pImageArray(nBackGrayOutput) = IntPtr.Zero
                         If (hr) Then GoTo ErrorExit
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImageBack, nWidth, nLen)
+                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImageBack, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nBackGrayOutput) = pOutputGrayImageBack
-                    ElseIf (pOutputGrayImageBack = CType(0, IntPtr)) Then
-                        Dim nWidth As Integer = 0
-                        Dim nLen As Integer = 0
-                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImageBack, nWidth, nLen)
+                    ElseIf (pOutputGrayImageBack = IntPtr.Zero) Then
+                        hr = ZalleFenAPI.ampCreateGrayWorkImage(pOutputGrayImageBack, 0, 0)
                         If (hr) Then GoTo ErrorExit
                         Me.m_pImageArray(nBackGrayOutput) = pOutputGrayImageBack
                     End If
@@ -283,8 +267,8 @@ ErrorExit:
         ' Skew, Done180 and DoneRepair keep their previous values unless the whole call succeeded.
         If (hr = 0) Then
             Me.m_micr_dblSkew = Me.m_ampMICRInfo.Skew
-            Me.m_micr_nDone180 = CType(Me.m_ampMICRInfo.Done180, Integer)
-            Me.m_micr_nDoneRepair = CType(Me.m_ampMICRInfo.DoneRepair, Integer)
+            Me.m_micr_nDone180 = Me.m_ampMICRInfo.Done180
+            Me.m_micr_nDoneRepair = Me.m_ampMICRInfo.DoneRepair
 
         End If
 
@@ -487,10 +471,10 @@ ErrorExit:
         Dim hr As Integer
         Dim nResultsLen As Integer
 
-        Dim pInputImage As IntPtr = CType(0, IntPtr)
-        Dim pInputImageBack As IntPtr = CType(0, IntPtr)
-        Dim pOutputImage As IntPtr = CType(0, IntPtr)
-        Dim pOutputImageBack As IntPtr = CType(0, IntPtr)
+        Dim pInputImage As IntPtr = IntPtr.Zero
+        Dim pInputImageBack As IntPtr = IntPtr.Zero
+        Dim pOutputImage As IntPtr = IntPtr.Zero
+        Dim pOutputImageBack As IntPtr = IntPtr.Zero
 
         Dim Results As String = ""
 
@@ -515,7 +499,7 @@ ErrorExit:
 
         ' Without a work image, status 1 is returned and no slot is touched. The scanner result
         ' has already been zeroed, so GetReadScannerResults then returns zeros.
-        If (Me.m_pWorkImage = CType(0, IntPtr)) Then
+        If (Me.m_pWorkImage = IntPtr.Zero) Then
             hr = 1
         Else
             hr = 0
@@ -543,7 +527,7 @@ ErrorExit:
             End If
 
             If (nBackInput = -1) Then
-                pInputImageBack = CType(0, IntPtr)
+                pInputImageBack = IntPtr.Zero
             ElseIf ((nBackInput >= 0) And (nBackInput <= 9)) Then
                 pInputImageBack = Me.m_pImageArray(nBackInput)
             Else
@@ -555,26 +539,22 @@ ErrorExit:
 
             ' look for ampimage specified output buffers for front and back images
             If (nFrontOutput = -1) Then
-                pOutputImage = CType(0, IntPtr)
+                pOutputImage = IntPtr.Zero
             ElseIf ((nFrontOutput >= 0) And (nFrontOutput <= 9)) Then
                 pOutputImage = Me.m_pImageArray(nFrontOutput)
                 ' An existing image in the output slot is released before a new one is created, so
                 ' each call leaves a fresh image in the slot.
-                If (pOutputImage <> CType(0, IntPtr)) Then
+                If (pOutputImage <> IntPtr.Zero) Then
                     hr = ZalleFenAPI.ampFreeImage(pOutputImage)
-                    Me.m_pImageArray(nFrontOutput) = CType(0, IntPtr)
+                    Me.m_pImageArray(nFrontOutput) = IntPtr.Zero
                     ' A nonzero status from the free or create jumps to ErrorExit and skips the
                     ' native read. Slots already replaced stay replaced.
                     If (hr) Then GoTo ErrorExit
-                    Dim newWidth As Integer = 0
-                    Dim newLen As Integer = 0
-                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, newWidth, newLen)
+                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, 0, 0)
                     If (hr) Then GoTo ErrorExit
                     Me.m_pImageArray(nFrontOutput) = pOutputImage
-                ElseIf (pOutputImage = CType(0, IntPtr)) Then
-                    Dim nWidth As Integer = 0
-                    Dim nLen As Integer = 0
-                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, nWidth, nLen)
+                ElseIf (pOutputImage = IntPtr.Zero) Then
+                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImage, 0, 0)
                     If (hr) Then GoTo ErrorExit
                     Me.m_pImageArray(nFrontOutput) = pOutputImage
                 End If
@@ -586,22 +566,18 @@ ErrorExit:
             End If
 
             If (nBackOutput = -1) Then
-                pOutputImageBack = CType(0, IntPtr)
+                pOutputImageBack = IntPtr.Zero
             ElseIf ((nBackOutput >= 0) And (nBackOutput <= 9)) Then
                 pOutputImageBack = Me.m_pImageArray(nBackOutput)
-                If (pOutputImageBack <> CType(0, IntPtr)) Then
+                If (pOutputImageBack <> IntPtr.Zero) Then
                     hr = ZalleFenAPI.ampFreeImage(pOutputImageBack)
-                    Me.m_pImageArray(nBackOutput) = CType(0, IntPtr)
+                    Me.m_pImageArray(nBackOutput) = IntPtr.Zero
                     If (hr) Then GoTo ErrorExit
-                    Dim nWidth As Integer = 0
-                    Dim nLen As Integer = 0
-                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, nWidth, nLen)
+                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, 0, 0)
                     If (hr) Then GoTo ErrorExit
                     Me.m_pImageArray(nBackOutput) = pOutputImageBack
                 Else
-                    Dim nWidth As Integer = 0
-                    Dim nLen As Integer = 0
-                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, nWidth, nLen)
+                    hr = ZalleFenAPI.ampCreateWorkImage(pOutputImageBack, 0, 0)
                     If (hr) Then GoTo ErrorExit
                     Me.m_pImageArray(nBackOutput) = pOutputImageBack
                 End If
@@ -655,8 +631,8 @@ ErrorExit:
         ' previous read's values.
         If (hr = 0) Then
             Me.m_micr_dblSkew = Me.m_ampMICRInfo.Skew
-            Me.m_micr_nDone180 = CType(Me.m_ampMICRInfo.Done180, Integer)
-            Me.m_micr_nDoneRepair = CType(Me.m_ampMICRInfo.DoneRepair, Integer)
+            Me.m_micr_nDone180 = Me.m_ampMICRInfo.Done180
+            Me.m_micr_nDoneRepair = Me.m_ampMICRInfo.DoneRepair
 
         End If
 

@@ -303,29 +303,16 @@ Partial Public Class WelteLio
                 DbgPrint("GetRunsInfo: source image grayscale." & vbCrLf)
             End If
 
-            Dim nTempImageHeight As Integer
-            Dim nTempImageWidth As Integer
-
             ' create bilevel image
-            nTempImageWidth = 0
-            nTempImageHeight = 0
-
             ' Failure here throws at once. Nothing has been allocated yet, so there is nothing to
             ' free.
-            nStatus = ZalleFenAPI.ampCreateWorkImage(pTempBilevelImage, _
-                                    nTempImageWidth, nTempImageHeight)
+            nStatus = ZalleFenAPI.ampCreateWorkImage(pTempBilevelImage, 0, 0)
             If nStatus Then
                 Throw New System.Exception("GetRunsInfo - unable to create temp bilevel image")
             End If
 
             ' create grayscale image
-            nTempImageHeight = 0
-            nTempImageWidth = 0
-
-            ' Both dimensions are 0 here, so passing height before width, unlike the bilevel call
-            ' above, has no effect.
-            nStatus = ZalleFenAPI.ampCreateGrayWorkImage(pTempGrayImage, _
-                                    nTempImageHeight, nTempImageWidth)
+            nStatus = ZalleFenAPI.ampCreateGrayWorkImage(pTempGrayImage, 0, 0)
             If nStatus Then
                 ' The bilevel image already exists, so it is freed before throwing. Otherwise it
                 ' would be lost.
@@ -339,20 +326,15 @@ Partial Public Class WelteLio
             ' and returned, and the later steps are skipped.
             If nStatus = 0 Then
 
-                ' threshold into bilevel
-                nTempImageHeight = 7
-                ' nTempImageHeight is reused here to pass the flags value 7. This matches the
-                ' default thresholding noted for the direct path.
+                ' threshold into bilevel, with the default thresholding noted for the direct path
                 nStatus = ZalleFenAPI.ampGreyImageProcess(pTempGrayImage, _
-                                                    nTempImageHeight)
+                                                    ampGrayFlags.ampGrayConvertEnhancedThreshold)
                 If nStatus = 0 Then
 
                     ' convert to bilevel image
-                    nTempImageHeight = 0
-                    nTempImageWidth = 0
                     nStatus = ZalleFenAPI.ampConvertImage(pTempGrayImage, _
                                             pTempBilevelImage, _
-                                              nTempImageHeight, nTempImageWidth)
+                                              0, 0)
                     If nStatus = 0 Then
 
                         ' force change point

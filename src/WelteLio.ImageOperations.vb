@@ -34,31 +34,20 @@ Partial Public Class WelteLio
     Dim rcVal As Integer = 0
     Dim zallefenStatus As Integer
     Dim bitDepth As Integer
-    Dim hWorkDIB As IntPtr = New IntPtr(0)
-    Dim hWorkImage As IntPtr
-    Dim tempBuffer As IntPtr
-    Dim temp As IntPtr
+    Dim hBilevelImage As IntPtr = IntPtr.Zero
+    Dim hGrayImage As IntPtr
+    Dim imageWidth As Integer
+    Dim imageHeight As Integer
     Dim leftOffset As Integer
     Dim topOffset As Integer
     Dim maxWidth As Integer
     Dim maxHeight As Integer
-    Dim grayImageEnable As Integer
-    Dim zallefenOptions As String = ""
-    Dim zallefenFileType As String = ""
-    Dim flags As Integer
 
-    hWorkImage = New IntPtr(0)
-    tempBuffer = New IntPtr(0)
-    flags = 0
+    hGrayImage = IntPtr.Zero
     bitDepth = 0
 
-    'copy the arguments over to local variables so they can be pinned
-    temp = dwBufferAddress
-    zallefenOptions = options
-    zallefenFileType = fileType
-
     ' A zero buffer address is rejected before any native call is made.
-    If (CType(temp, Long) = 0) Then
+    If (dwBufferAddress = IntPtr.Zero) Then
       Throw New System.Exception("ampImage: SaveImageToMemory")
     End If
 
@@ -72,12 +61,12 @@ Partial Public Class WelteLio
       ' Only the last out value, the bit depth, is used here. It is cached only when the call
       ' succeeds.
       zallefenStatus = ampGetGrayImageMetrics(m_pWorkImage, _
-                                             maxWidth, _
-                                             maxHeight, _
+                                             imageWidth, _
+                                             imageHeight, _
                                              leftOffset, _
                                              topOffset, _
-                                             flags, _
-                                             grayImageEnable, _
+                                             maxWidth, _
+                                             maxHeight, _
                                              bitDepth)
 
       If (zallefenStatus = 0) Then
@@ -91,7 +80,7 @@ Partial Public Class WelteLio
                                     options, _
                                     fileType, _
                                     0, _
-                                    temp, _
+                                    dwBufferAddress, _
                                     dwBufferSize, _
                                     pdwBufferUsed)
       Else
@@ -100,72 +89,59 @@ Partial Public Class WelteLio
           DbgPrint("SaveImageToMemory: source image grayscale." + vbCrLf)
         End If
 
-        Dim wMaxWidth As Integer = 0
-        Dim wMaxHeight As Integer = 0
-
-        zallefenStatus = ampCreateWorkImage(hWorkDIB, _
-                                            wMaxWidth, _
-                                            wMaxHeight)
+        zallefenStatus = ampCreateWorkImage(hBilevelImage, 0, 0)
 
         If (zallefenStatus <> 0) Then
           Throw New System.Exception("ampImage: SaveImageToMemory - unable to create temp bilevel image")
         End If
 
-        wMaxHeight = 0
-        wMaxWidth = 0
-
-        zallefenStatus = ampCreateGrayWorkImage(tempBuffer, _
-                                           wMaxHeight, _
-                                           wMaxWidth)
+        zallefenStatus = ampCreateGrayWorkImage(hGrayImage, 0, 0)
 
         ' The bi-level image created just above must be freed here, or it would outlive the
         ' exception.
         If (zallefenStatus <> 0) Then
-          ampFreeImage(hWorkDIB)
+          ampFreeImage(hBilevelImage)
           Throw New System.Exception("ampImage: SaveImageToMemory - unable to create temp grayscale image")
         End If
 
         zallefenStatus = ampCopyImage(m_pWorkImage, _
-                                    tempBuffer)
+                                    hGrayImage)
 
         ' Each step runs only if the one before returned 0. The first nonzero status becomes
         ' rcVal, and the save is skipped.
         If (zallefenStatus = 0) Then
-          wMaxHeight = 7
-          zallefenStatus = ampGreyImageProcess(tempBuffer, wMaxHeight)
+          zallefenStatus = ampGreyImageProcess(hGrayImage, ampGrayFlags.ampGrayConvertEnhancedThreshold)
           If (zallefenStatus = 0) Then
-            wMaxHeight = 0
-            wMaxWidth = 0
-            zallefenStatus = ampConvertImage(tempBuffer, _
-                                            hWorkDIB, _
-                                            wMaxHeight, _
-                                            wMaxWidth)
+            zallefenStatus = ampConvertImage(hGrayImage, _
+                                            hBilevelImage, _
+                                            0, _
+                                            0)
             If (zallefenStatus = 0) Then
-              zallefenStatus = ampForceToChangePoint(hWorkDIB)
+              zallefenStatus = ampForceToChangePoint(hBilevelImage)
             End If
           End If
         End If
 
         rcVal = zallefenStatus
         If (zallefenStatus = 0) Then
-          rcVal = ampSaveImageBuffer(hWorkDIB, _
-                                      zallefenOptions, _
-                                      zallefenFileType, _
+          rcVal = ampSaveImageBuffer(hBilevelImage, _
+                                      options, _
+                                      fileType, _
                                       0, _
-                                      temp, _
+                                      dwBufferAddress, _
                                       dwBufferSize, _
                                       pdwBufferUsed)
         End If
 
         ' Both temporary images are freed on success and failure alike. Their free statuses
         ' overwrite zallefenStatus but never rcVal.
-        zallefenStatus = ampFreeImage(hWorkDIB)
-        zallefenStatus = ampFreeImage(tempBuffer)
+        zallefenStatus = ampFreeImage(hBilevelImage)
+        zallefenStatus = ampFreeImage(hGrayImage)
       End If
 
       ' A save status of 24 only adds a trace hint about buffer size. The return code is passed
       ' back unchanged.
-      If ((rcVal = 24) And (rcVal = 24) And (m_nDebugTraceEnable > 0)) Then
+      If ((rcVal = 24) And (m_nDebugTraceEnable > 0)) Then
         DbgPrint("ampSaveImageToMemory: the buffer size of " + dwBufferSize.ToString + " bytes may have been too small. " & vbCrLf)
       End If
 
@@ -210,9 +186,7 @@ Partial Public Class WelteLio
     Dim pixelBitDepth As Integer
     Dim hWorkDIB As IntPtr
     Dim tagRect As ampRECT
-    Dim grayImageEnable As Integer
-    Dim itemp As IntPtr
-    Dim zero As IntPtr = 0
+    Dim pAddress As IntPtr = IntPtr.Zero
 
     ' The previous scaled image is freed before anything else. If that free fails, the call
     ' returns at once and the work image is left untouched.
@@ -415,24 +389,23 @@ Partial Public Class WelteLio
 
     End If
 
-    ' The pixel address is written into the local named zero. pdwAddress is set only when every
-    ' step succeeds, but pdwBytePitch may already have been written before an earlier failure
-    ' return.
+    ' pdwAddress is set only when every step succeeds, but pdwBytePitch may already have been
+    ' written before an earlier failure return.
     If (zallefenStatus = 0) Then
       zallefenStatus = ampGetImageAddress(m_pScaledWorkImage, _
-                        zero)
+                        pAddress)
     End If
 
     If (m_nDebugTraceEnable) Then
       DbgPrint(" Address status = " + zallefenStatus.ToString + vbCrLf)
-      DbgPrint(" Pixel Address = " + zero.ToString + vbCrLf)
+      DbgPrint(" Pixel Address = " + pAddress.ToString + vbCrLf)
     End If
 
     If (zallefenStatus <> 0) Then
       Return (zallefenStatus)
     End If
 
-    pdwAddress = zero
+    pdwAddress = pAddress
     Return (0)
 
   End Function
@@ -448,17 +421,10 @@ Partial Public Class WelteLio
     Dim rcVal As Integer = 0
     Dim zallefenStatus As Integer
     Dim hFilterImage As IntPtr
-    Dim maxWidth As Integer
-    Dim maxHeight As Integer
-
-    maxWidth = 0
-    maxHeight = 0
 
     ' The destination is created before CheckWorkImage, so a create failure throws even when no
     ' image is loaded.
-    zallefenStatus = ampCreateWorkImage(hFilterImage, _
-                                       maxWidth, _
-                                       maxHeight)
+    zallefenStatus = ampCreateWorkImage(hFilterImage, 0, 0)
 
     If (zallefenStatus <> 0) Then
       Throw New System.Exception("ampImage: FilterImage - create image error")
@@ -787,7 +753,6 @@ Partial Public Class WelteLio
   Public Function GetMessage(ByVal rcVal As Integer, _
                                ByRef strMessage As String) As Integer
     Dim zallefenStatus As Integer = 0
-    Dim rcGetMessage As Integer
 
     zallefenStatus = ampGetMessageText(rcVal, strMessage)
 
@@ -807,15 +772,7 @@ Partial Public Class WelteLio
                                 ByVal rectBottom As Integer) As Integer
 
     Dim rcVal As Integer = 0
-    Dim zallefenStatus As Integer
-    Dim pointType As ampRECT
-    Dim outText As String
-    Dim outFontStyle As String
-    Dim outFontOptions As String
-
-    outText = outputText
-    outFontStyle = fontStyle
-    outFontOptions = fontOptions
+    Dim tagRect As ampRECT
 
     rcVal = CheckWorkImage()
 
@@ -824,15 +781,15 @@ Partial Public Class WelteLio
         DbgPrint("AnnotateImage: CheckWorkImage passed." + vbCrLf)
       End If
 
-      pointType.iLeft = rectLeft
-      pointType.iTop = rectTop
-      pointType.iRight = rectRight
-      pointType.iBottom = rectBottom
+      tagRect.iLeft = rectLeft
+      tagRect.iTop = rectTop
+      tagRect.iRight = rectRight
+      tagRect.iBottom = rectBottom
       rcVal = ampAnnotateImage(m_pWorkImage, _
-                                outText, _
-                                outFontStyle, _
-                                outFontOptions, _
-                                pointType)
+                                outputText, _
+                                fontStyle, _
+                                fontOptions, _
+                                tagRect)
 
       If (rcVal = 0) Then
         If (m_nDebugTraceEnable) Then
@@ -887,12 +844,7 @@ Partial Public Class WelteLio
     Else
       ' --- Create a destination image
       Dim pDestImage As IntPtr
-      Dim createWidth As Integer = 0
-      Dim createHeight As Integer = 0
-
-      zallefenStatus = ampCreateGrayWorkImage(pDestImage, _
-                                             createWidth, _
-                                             createHeight)
+      zallefenStatus = ampCreateGrayWorkImage(pDestImage, 0, 0)
 
       If (zallefenStatus <> 0) Then
         rcVal = zallefenStatus
@@ -963,12 +915,7 @@ Partial Public Class WelteLio
     Else
       ' --- Create a destination image
       Dim pDestImage As IntPtr
-      Dim createWidth As Integer = 0
-      Dim createHeight As Integer = 0
-
-      zallefenStatus = ampCreateGrayWorkImage(pDestImage, _
-                                             createWidth, _
-                                             createHeight)
+      zallefenStatus = ampCreateGrayWorkImage(pDestImage, 0, 0)
 
       If (zallefenStatus <> 0) Then
         rcVal = zallefenStatus
@@ -1041,12 +988,7 @@ Partial Public Class WelteLio
     Else
       ' --- Create a destination image
       Dim pDestImage As IntPtr
-      Dim createWidth As Integer = 0
-      Dim createHeight As Integer = 0
-
-      zallefenStatus = ampCreateWorkImage(pDestImage, _
-                                         createWidth, _
-                                         createHeight)
+      zallefenStatus = ampCreateWorkImage(pDestImage, 0, 0)
 
       If (zallefenStatus <> 0) Then
         rcVal = zallefenStatus
@@ -1220,12 +1162,7 @@ Partial Public Class WelteLio
     Else
       ' --- Create a destination image
       Dim pDestImage As IntPtr
-      Dim createWidth As Integer = 0
-      Dim createHeight As Integer = 0
-
-      zallefenStatus = ampCreateWorkImage(pDestImage, _
-                                         createWidth, _
-                                         createHeight)
+      zallefenStatus = ampCreateWorkImage(pDestImage, 0, 0)
 
       If (zallefenStatus <> 0) Then
         rcVal = zallefenStatus

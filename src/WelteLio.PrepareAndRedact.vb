@@ -19,9 +19,6 @@ Partial Public Class WelteLio
         Dim pDestWorkimage As System.IntPtr = IntPtr.Zero
         Dim nSkewDetected As Double = 0
         Dim LastError As String = ""
-        Dim i As Integer
-        Dim max_x As Integer
-        Dim max_y As Integer
         Dim nMaxHeight As Integer
         Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
@@ -180,8 +177,6 @@ GetOut:
         Dim VirtCoord As ZalleFenAPI.ampQUAD = New ZalleFenAPI.ampQUAD
         Dim nSkewDetected As Double = 0
         Dim LastError As String = ""
-        Dim max_x As Integer
-        Dim max_y As Integer
         Dim nMaxHeight As Integer
         Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
@@ -369,8 +364,6 @@ GetOut:
         Dim Status As Integer = 0
         Dim nSkewDetected As Double = 0.0
         Dim LastError As String = ""
-        Dim max_x As Integer
-        Dim max_y As Integer
         Dim nMaxHeight As Integer
         Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
@@ -694,7 +687,7 @@ GetOut:
         If Status = 0 Then
             ' Skew, Done180 and DoneRepair are copied only on success. After a failure they
             ' keep the zeros set at the top of the method.
-            m_micr_dblSkew = CDbl(m_ampMICRInfo.Skew)
+            m_micr_dblSkew = m_ampMICRInfo.Skew
             m_micr_nDone180 = m_ampMICRInfo.Done180
             m_micr_nDoneRepair = m_ampMICRInfo.DoneRepair
         End If

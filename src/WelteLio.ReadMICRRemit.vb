@@ -52,9 +52,6 @@ Partial Public Class WelteLio
         Dim nImageTopOffset As Integer
         Dim nMaximumWorkWidth As Integer
         Dim nMaximumWorkHeight As Integer
-        Dim nCurrentWorkWidth As Integer
-        Dim nCurrentWorkHeight As Integer
-        Dim nCurrentImageBPP As Integer
         Dim nRemitRegionLeft As Integer
         Dim nRemitRegionTop As Integer
         Dim nRemitRegionRight As Integer
@@ -64,16 +61,11 @@ Partial Public Class WelteLio
         Dim pWorkImage2 As IntPtr
         Dim pScaleImage As IntPtr
         Dim nBitDepth2 As Integer
-        Dim nImageLeftOffset2 As Integer
-        Dim nImageTopOffset2 As Integer
-        Dim nMaximumWorkWidth2 As Integer
-        Dim nMaximumWorkHeight2 As Integer
         Dim nCurrentWorkWidth2 As Integer
         Dim nCurrentWorkHeight2 As Integer
         Dim nCurrentImageBPP2 As Integer
 
         Dim szAppDirectory As String
-        Dim ampMICRInfoComplex As ZalleFenAPI.ampMICRINFO
         Dim micrInfo As ZalleFenAPI.ampMICRINFO
         Dim nRetCode As Integer
         Dim prepInfo As ZalleFenAPI.ampPrepInfo
@@ -82,7 +74,6 @@ Partial Public Class WelteLio
         Dim i As Integer
 
         ' Initialize some stuff
-        ampMICRInfoComplex = New ZalleFenAPI.ampMICRINFO
         micrInfo = New ZalleFenAPI.ampMICRINFO
         prepInfo = New ZalleFenAPI.ampPrepInfo
         carInfo = New ZalleFenAPI.ampCARINFO
@@ -215,11 +206,9 @@ Partial Public Class WelteLio
 
         pWorkImage = IntPtr.Zero
 
-        ampMICRInfoComplex.Initialize()
         micrInfo.Initialize()
 
         ' Then initialize the reader part
-        ampMICRInfoComplex.ZeroMemory()
         micrInfo.ZeroMemory()
         StringToBytes(m_micr_szAppDirectory & "\storage.dat", micrInfo.infile)
         StringToBytes("", micrInfo.outfile)
@@ -233,13 +222,6 @@ Partial Public Class WelteLio
         Else
             nRetCode = 0
 
-            nCurrentWorkWidth = 1
-            nCurrentWorkHeight = 0
-            nMaximumWorkWidth2 = 0
-            nMaximumWorkHeight2 = TOTALGOODINIT
-            nImageLeftOffset2 = 0
-            nImageTopOffset2 = 0
-            nCurrentImageBPP = 0
             nDidPrescaleImage = 0
 
             nRetCode = ZalleFenAPI.ampGetGrayImageMetrics(pWorkImage2, nImageWidth, nImageHeight, nImageLeftOffset, nImageTopOffset, nMaximumWorkWidth, nMaximumWorkHeight, nBitDepth)

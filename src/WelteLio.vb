@@ -932,25 +932,12 @@ Partial Public Class WelteLio
         Dim hTempImage As IntPtr = IntPtr.Zero
         Dim hTempImage2 As IntPtr = IntPtr.Zero
 
-        Dim ampDestConvert As ZalleFenAPI.ampConvertFlags
-        Dim thresholdLevel As Int32
-        Dim reverseFlag As Int32
-
         ' defaults
-        Dim szSaveLoadOptions As String
-        Dim szSaveFileType As String
         Const cFuncName As String = "SaveImage: "
         nResult = 0
         depth = 0
         nSts = 0
         loadResult = 0
-
-        ' allow no values
-        szSaveLoadOptions = ""
-        szSaveFileType = ""
-
-        szSaveLoadOptions = options
-        szSaveFileType = fileType
 
         ' create work POI
         nResult = CheckWorkImage()
@@ -970,7 +957,7 @@ Partial Public Class WelteLio
 
             ' These comparisons are case sensitive, because Option Compare defaults to Binary.
             ' "g4", for example, does not force 1-bit output.
-            If (szSaveFileType = "G4" Or szSaveFileType = "G32" Or szSaveFileType = "G31" Or szSaveFileType = "TF2") Then
+            If (fileType = "G4" Or fileType = "G32" Or fileType = "G31" Or fileType = "TF2") Then
                 nFileDepth = 1
             End If
 
@@ -982,18 +969,12 @@ Partial Public Class WelteLio
                 End If
                 ' source image is grayscale and file save requires conversion to bilevel
                 ' create temporary bilevel image
-                Dim nResolutionInt As Int32
-                Dim nColorType As Int32
-                nResolutionInt = 0
-                nColorType = 0
-                nSts = ZalleFenAPI.ampCreateWorkImage(hTempImage, nResolutionInt, nColorType)
+                nSts = ZalleFenAPI.ampCreateWorkImage(hTempImage, 0, 0)
                 If (nSts <> 0) Then
                     Throw New System.Exception("ampImage: SaveImage - unable to create temp bilevel image")
                 End If
                 ' create temporary grayscale image
-                nColorType = 0
-                nResolutionInt = 0
-                nSts = ZalleFenAPI.ampCreateGrayWorkImage(hTempImage2, nColorType, nResolutionInt)
+                nSts = ZalleFenAPI.ampCreateGrayWorkImage(hTempImage2, 0, 0)
                 If (nSts <> 0) Then
                     ' When the second temporary fails, the first one is freed before the throw.
                     ZalleFenAPI.ampFreeImage(hTempImage)
@@ -1004,14 +985,10 @@ Partial Public Class WelteLio
                 nSts = ZalleFenAPI.ampCopyImage(m_pWorkImage, hTempImage2)
                 If (nSts = 0) Then
                     ' use fixed dither here
-                    nColorType = ampGrayFlags.ampGrayConvertEnhancedThreshold
-
-                    nSts = ZalleFenAPI.ampGreyImageProcess(hTempImage2, nColorType)
+                    nSts = ZalleFenAPI.ampGreyImageProcess(hTempImage2, ampGrayFlags.ampGrayConvertEnhancedThreshold)
                     If (nSts = 0) Then
                         ' convert image with thresholding to bilevel
-                        ampDestConvert = ZalleFenAPI.ampConvertFlags.ampConvertThreshold
-                        thresholdLevel = 0
-                        nSts = ZalleFenAPI.ampConvertImage(hTempImage2, hTempImage, ampDestConvert, thresholdLevel)
+                        nSts = ZalleFenAPI.ampConvertImage(hTempImage2, hTempImage, ZalleFenAPI.ampConvertFlags.ampConvertThreshold, 0)
                         If (nSts = 0) Then
 
                             ' check current polarity vs hardware polarity
@@ -1019,8 +996,7 @@ Partial Public Class WelteLio
                             nSts = ZalleFenAPI.ampForceToChangePoint(hTempImage)
                         End If
                         If (nSts = 0) Then
-                            reverseFlag = 0
-                            nSts = ZalleFenAPI.ampSaveImage(hTempImage, filename, szSaveLoadOptions, szSaveFileType, reverseFlag)
+                            nSts = ZalleFenAPI.ampSaveImage(hTempImage, filename, options, fileType, 0)
                         End If
                     End If
                 End If
@@ -1032,8 +1008,7 @@ Partial Public Class WelteLio
                 ZalleFenAPI.ampFreeImage(hTempImage)
             Else
                 ' save image from the working image - this method uses the file extension
-                reverseFlag = 0
-                nResult = ZalleFenAPI.ampSaveImage(m_pWorkImage, filename, szSaveLoadOptions, szSaveFileType, reverseFlag)
+                nResult = ZalleFenAPI.ampSaveImage(m_pWorkImage, filename, options, fileType, 0)
             End If
 
             If (nResult = 0) Then

@@ -497,7 +497,6 @@ Public Class ZalleFenVerify
         Dim nMinC As Integer
         Dim nFieldMinConfidence As Integer = -1
         Dim nMinTC As Integer
-        Dim nSaveEngineLevel As Integer
         Dim nField1 As Integer
         Dim nField2 As Integer
         Dim nError As Integer = 0
@@ -531,7 +530,7 @@ Public Class ZalleFenVerify
         nError = ampGetFileVersion(strVersion, nMinC, nFieldMinConfidence, nField1, nField2)
 
         ' The version call acts as a gate: a nonzero status returns before members are reset. Its
-        ' outputs are not used later, since nMinC and nFieldMinConfidence are overwritten.
+        ' outputs are not used later; nFieldMinConfidence is overwritten.
         If (nError <> 0) Then
             Return nError
         End If
@@ -626,11 +625,9 @@ Public Class ZalleFenVerify
                 ' the worker runs.
                 m_nIRDMode = 0
 
-                nMinC = 0
-                nSaveEngineLevel = 0
                 '
 
-                nError = ampCreateWorkImage(pWO, nMinC, nSaveEngineLevel)
+                nError = ampCreateWorkImage(pWO, 0, 0)
 
                 If (nError <> 0) Then
                     Return nError
@@ -643,9 +640,7 @@ Public Class ZalleFenVerify
             Case VP_FIELDIRDVERIFYMODE
 
                 m_nIRDMode = 1
-                nSaveEngineLevel = 0
-                nMinC = 0
-                nError = ampCreateWorkImage(pWO, nSaveEngineLevel, nMinC)
+                nError = ampCreateWorkImage(pWO, 0, 0)
 
                 If (nError <> 0) Then
                     Return nError
@@ -657,9 +652,7 @@ Public Class ZalleFenVerify
 
             Case VP_MICRVERIFYMODE
 
-                nSaveEngineLevel = 0
-                nMinC = 0
-                nError = ampCreateWorkImage(pWO, nSaveEngineLevel, nMinC)
+                nError = ampCreateWorkImage(pWO, 0, 0)
 
                 If (nError <> 0) Then
                     Return nError
@@ -671,10 +664,8 @@ Public Class ZalleFenVerify
 
             Case VP_IRDVERIFYMODE
 
-                nSaveEngineLevel = 0
-                nMinC = 0
 
-                nError = ampCreateWorkImage(pWO, nSaveEngineLevel, nMinC)
+                nError = ampCreateWorkImage(pWO, 0, 0)
                 If (nError <> 0) Then
                     Return nError
                 End If
@@ -764,7 +755,6 @@ Public Class ZalleFenVerify
         Dim nOK1Errors As Integer
         Dim nOK2Errors As Integer
         Dim nTemp As Integer
-        Dim nTemp2 As Integer
         Dim nError As Integer
         Dim nIndex As Integer
         Dim nReturnStat As Integer
@@ -856,11 +846,9 @@ Public Class ZalleFenVerify
             Return (nError)
         End If
 
-        nTemp = 0
-        nTemp2 = 0
         ' pW2Image is a scratch image owned by this function. Every exit after a successful create
         ' frees it, while the caller's pWImage is never freed here.
-        nError = ampCreateWorkImage(pW2Image, nTemp, nTemp2)
+        nError = ampCreateWorkImage(pW2Image, 0, 0)
 
         If (nError <> 0) Then
 
@@ -1775,8 +1763,6 @@ Public Class ZalleFenVerify
         Dim pWDest As IntPtr
         Dim nMaxWidth As Integer
         Dim szType As String
-        Dim nTemp As Integer
-        Dim nTemp2 As Integer
         Dim nDepth As Integer
         '
         '  Filter it
@@ -1813,9 +1799,7 @@ Public Class ZalleFenVerify
         '
         '  Filter work image
         '
-        nTemp = 0
-        nTemp2 = 0
-        nError = ampCreateWorkImage(pWDest, nTemp, nTemp2)
+        nError = ampCreateWorkImage(pWDest, 0, 0)
         If (nError <> 0) Then
 
             Return nError

@@ -337,7 +337,7 @@ Partial Public Class WelteLio
         Dim nWidth, nHeight, nLeftOffset, nTopOffset, nBitDepth As Integer
         Dim nMetricsResult As Integer = 0
         ampResult = 0
-        If m_pWorkImage = CType(0, IntPtr) Then
+        If m_pWorkImage = IntPtr.Zero Then
             If m_nDebugTraceEnable <> 0 Then
                 DbgPrint("CheckWorkImage: Creating Work Image" & vbCrLf)
             End If
@@ -369,11 +369,11 @@ Partial Public Class WelteLio
         ' Any existing work image is freed first so the new one takes the requested size and the
         ' current grey setting. The pointer is zeroed so that a failed create never leaves a freed
         ' handle behind.
-        If Not (m_pWorkImage = CType(0, IntPtr)) Then
+        If Not (m_pWorkImage = IntPtr.Zero) Then
             ZalleFenAPI.ampFreeImage(m_pWorkImage)
             m_pWorkImage = 0
         End If
-        If m_pWorkImage = CType(0, IntPtr) Then
+        If m_pWorkImage = IntPtr.Zero Then
             If m_nDebugTraceEnable <> 0 Then
                 DbgPrint("CheckWorkImage: Creating Work Image" & vbCrLf)
             End If
@@ -639,7 +639,7 @@ Partial Public Class WelteLio
     Protected Function nDespeckleImage(ByRef pWSrc As IntPtr, ByVal nType As Integer, ByVal nThreshold As Integer) As Integer
         Dim nWidth, nHeight, nMaxHeight, nBitDepth As Integer
         Dim ampResult As Integer = 0
-        If pWSrc = CType(0, IntPtr) Then
+        If pWSrc = IntPtr.Zero Then
             Return 3
         End If
         ' Return codes are 3 for no image and 47 for a filter type outside FILTERTYPEMIN to
