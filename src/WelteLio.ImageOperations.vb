@@ -491,12 +491,9 @@ Partial Public Class WelteLio
             DbgPrint("get_xResolution: Image Is Loaded." + vbCrLf)
           End If
 
-          ' The out arguments are passed in swapped order, so resolutionY receives the first
-          ' resolution value. That is the slot the setters write as X, and the getter returns
-          ' it.
           zallefenStatus = ampGetImageResolution(m_pWorkImage, _
-                                                resolutionY, _
-                                                resolutionX)
+                                                resolutionX, _
+                                                resolutionY)
         Else
           Throw New System.Exception("ampImage: xResolution - no image loaded.")
         End If
@@ -504,7 +501,7 @@ Partial Public Class WelteLio
 
       ' If CheckWorkImage fails, this returns 0 without throwing. The native status is never
       ' checked, so a failed read also gives 0.
-      Return (resolutionY)
+      Return (resolutionX)
     End Get
     Set(ByVal Value As Integer)
       Dim rcVal As Integer

@@ -52,8 +52,8 @@ Partial Public Class WelteLio
         '* Declare local variables
         '*******************************************************
         'Declare required data types
-        Dim nUprightCharCount As Int32
-        Dim nUprightWhiteCount As Int32
+        Dim nUpsideDownCharCount As Int32
+        Dim nUpsideDownWhiteCount As Int32
         Dim byChar As Byte
         Dim ampMICRInfoUpright As New ZalleFenAPI.ampMICRINFO
         Dim ampMICRInfoUpsideDown As New ZalleFenAPI.ampMICRINFO
@@ -582,20 +582,20 @@ Partial Public Class WelteLio
                             i = ampMICRInfoUpsideDown.lastchar
                             If i < 0 Or i >= ampMICRInfoUpsideDown.resultchar.Length Then i = ampMICRInfoUpsideDown.resultchar.Length - 1
                             ampMICRInfoUpsideDown.resultchar(i) = 0
-                            nUprightCharCount = 0
-                            nUprightWhiteCount = 0
+                            nUpsideDownCharCount = 0
+                            nUpsideDownWhiteCount = 0
                             For nComboIncrement = 0 To Math.Min(ampMICRInfoUpsideDown.lastchar, ampMICRInfoUpsideDown.resultchar.Length) - 1
                                 byChar = ampMICRInfoUpsideDown.resultchar(nComboIncrement)
                                 If byChar = 42 Then
-                                    nUprightWhiteCount += 1
+                                    nUpsideDownWhiteCount += 1
                                 ElseIf byChar <> 32 Then
-                                    nUprightCharCount += 1
+                                    nUpsideDownCharCount += 1
                                 End If
                             Next
                             ' The good count is non-space characters minus asterisks. For example,
                             ' 20 characters and 3 asterisks give 17, so each asterisk lowers the
                             ' score.
-                            nComboCharCount = nUprightCharCount - nUprightWhiteCount
+                            nComboCharCount = nUpsideDownCharCount - nUpsideDownWhiteCount
                             ' The upright result is kept only when its good count is strictly
                             ' greater; a tie goes to the second pass. For example, 18 upright
                             ' against 18 upside-down keeps the upside-down read and its image.
