@@ -685,7 +685,6 @@ Partial Public Class WelteLio
 
   Public Function GetCOMVersion(ByRef strVersion As String, ByRef major1 As Integer, ByRef major2 As Integer, ByRef minor1 As Integer, ByRef minor2 As Integer) As Integer
     Dim rcVal As Integer = 0
-    Dim tmpStr As String = ""
 
     ' __AMP_COMFILE_VERSION must hold at least four elements, or these reads throw. This method
     ' always returns 0.

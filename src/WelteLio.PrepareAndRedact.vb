@@ -18,7 +18,6 @@ Partial Public Class WelteLio
         Dim pSourceWorkimage As System.IntPtr = IntPtr.Zero
         Dim pDestWorkimage As System.IntPtr = IntPtr.Zero
         Dim nSkewDetected As Double = 0
-        Dim LastError As String = ""
         Dim nMaxHeight As Integer
         Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
@@ -175,8 +174,6 @@ GetOut:
         'SET SOURCE INFO ****************************************************************************
         Dim Status As Integer = 0
         Dim VirtCoord As ZalleFenAPI.ampQUAD = New ZalleFenAPI.ampQUAD
-        Dim nSkewDetected As Double = 0
-        Dim LastError As String = ""
         Dim nMaxHeight As Integer
         Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
@@ -362,8 +359,6 @@ GetOut:
     Public Function PrepareCouponImage(ByVal nSourceBuffer As Integer, ByVal nDestinationBuffer As Integer, ByRef PrepInfo As ZalleFenAPI.ampPrepInfo, ByVal nImageType As Integer, ByRef pVirtualCoord As ZalleFenAPI.ampQUAD, ByVal nMinDx As Integer, ByVal nMinDy As Integer, ByVal nMinGlyphs As Integer, ByVal nTypeGlyphs As Integer, ByRef pnFoundGlyphs As Integer, ByRef pnGlyphX As Integer, ByRef pnGlyphY As Integer, ByRef pnGlyphDX As Integer, ByRef pnGlyphDY As Integer, ByRef pnStrengthLeftOut As Integer, ByRef pnStrengthRightOut As Integer, ByRef pnStrengthTopOut As Integer, ByRef pnStrengthBottomOut As Integer) As Integer
         'SET SOURCE INFO ****************************************************************************
         Dim Status As Integer = 0
-        Dim nSkewDetected As Double = 0.0
-        Dim LastError As String = ""
         Dim nMaxHeight As Integer
         Dim nMaxWidth As Integer
         Dim pixelDepth As Integer
@@ -588,9 +583,7 @@ GetOut:
         Dim i As Integer
         Dim DoneImageUpdate As Integer
         Dim DoneCombo As Integer
-        Dim LastError As String = ""
         Dim MicrResults As String = ""
-        Dim ImageType As String = ""
         Dim intMicrCount As Integer = 0
         Dim currentChar As Byte
         Dim RejectCount As Integer

@@ -516,7 +516,6 @@ Partial Public Class WelteLio
                             ampMICRInfoUpsideDown.iFilter = 0
 
                             Dim nSentinal As Int32
-                            nSentinal = 0
                             nSentinal = MICROCRInfo.lastchar
                             ' With no characters recognised, the region is reported as all zeros.
                             If (nSentinal = 0) Then
@@ -712,8 +711,6 @@ ExitTag:
         'Declare ampVerify specific property types
         Dim nReturnValue As Int32 = 0
         Dim nCount As Int32
-        Dim i As Int32 = 0
-        Dim nVerifyOutput As Int32 = 0
 
         'Get verify output properies
         Dim nVerifyStatus As Int32 = 0
